@@ -391,8 +391,8 @@ NoSuccess:
                 outp = outp & (ol)
             ElseIf ac < &H800 Then
                 ' Backslash and And bind tighter than Or. U+00E9 (233) becomes C3 A9.
-                c1 = Chr$(ac \ 64 Or &HC0)
-                c2 = Chr$(ac And &H3F Or &H80)
+                c1 = Chr(ac \ 64 Or &HC0)
+                c2 = Chr(ac And &H3F Or &H80)
                 outp = outp & (c1 & c2)
             Else
                 c1 = Chr(ac \ 4096 Or &HE0)
@@ -499,7 +499,7 @@ NoSuccess:
         I = 1
         Do Until I > Len(TmpString)
             MatchedString = Mid(TmpString, I, 1)
-            Dim test = 0
+            Dim test As Double = 0
             If Not (Double.TryParse(MatchedString, test)) Then
                 ' Letters map as AscW - 55, giving A=10 through Z=35. Any other non-digit
                 ' character returns an empty string.

@@ -7,20 +7,6 @@ Imports SAFVB6Helper
 
 Partial Public Module SAFServFunctions
 
-	Private Enum safStrings
-		str_First
-		str_askCertifyDocs '= 1 
-		str_askCertifyBookings
-		str_askExistsReserved
-		str_systemAccounting
-		str_systemStore
-		str_systemBank
-		str_systemCA
-		str_systemPurchase
-		str_systemSales
-		str_systemWages
-		str_Last
-	End Enum
 	
 	Public Enum ReadMode
 		sBinary

@@ -78,7 +78,7 @@ Partial Public Module SAFServFunctions
             'Kontrola neucetnich dokladu
             pObj = pSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM BBooking WHERE IsCertified=0 AND DealDate<" & SQLDate(ParamsValue(Params, "CloseDate"), False, False))
             If CInt(pObj.Field("C")) > 0 Then
-                If CallBack.MsgBox(77, SStr(safStrings.str_askCloseBookingPending, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then
+                If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyBookings, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then
                     pSAFConnect.ExecuteSQL("UPDATE BBooking SET IsCertified=1 WHERE IsCertified=0 AND DealDate<" & SQLDate(ParamsValue(Params, "CloseDate"), False, False), CType(4, SQLExecuteEnum))
                     CallBack.Notify(77, enuSAFNotifies.sntRepaint)
                 Else
@@ -134,7 +134,7 @@ Partial Public Module SAFServFunctions
                 CallBack.MsgBox(77, SStr(pErr.str_askExistsReserved))
                 Exit Function
             Else
-                If CallBack.MsgBox(77, SStr(safStrings.str_askClosePending, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then
+                If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyDocs, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then
                     CallBack.Notify(77, enuSAFNotifies.sntMessage, , 4)
                     pSAFConnect.ExecuteSQL("UPDATE GDocument SET IsCertified = 1 WHERE IsCertified=0 AND DealDate < " & SQLDate(ParamsValue(Params, "CloseDate"), False, False) & " AND " & pPartCondition)
                     CallBack.Notify(77, enuSAFNotifies.sntRepaint)
@@ -200,6 +200,7 @@ Err:
             sw = New StreamWriter(pFileName, False, System.Text.Encoding.UTF8)
             sw.Write(pBinData)
             sw.Close()
+            Bin2File = True
         End If
 Err:
     End Function

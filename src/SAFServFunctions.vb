@@ -25,6 +25,11 @@ Partial Public Module SAFServFunctions
     Private strArray(,) As String
     Private mStringsLoaded As Boolean
 
+    Sub New()
+        ' Chr and Asc of characters above 127 need the ANSI code pages.
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
+
     Private Sub Map_Str(ByVal sID As safStrings, ByVal s_Eng As String, ByVal s_Est As String, Optional ByVal s_Rus As String = "")
         'Map to Eng, Est and Rus versions
         strArray(sID, 3) = s_Eng
