@@ -38,34 +38,34 @@ Partial Public Module SAFServFunctions
         If pSystemName = "Booking" Then
             'Kontrola uzavirek ostatnich modulu
             'Sklad
-            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Store", "")) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
+            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Store", 0)) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
                 ' This overwrites SystemName in the caller's Params before recursing. Each module
                 ' must close before Booking, and any module that fails leaves accounting open.
                 ParamsValue(Params, "SystemName") = "Store"
                 If ClosePeriod(Params) = False Then Exit Function
             End If
             'Banka pokladna
-            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Bank", "")) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
+            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Bank", 0)) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
                 ParamsValue(Params, "SystemName") = "Bank"
                 If ClosePeriod(Params) = False Then Exit Function
             End If
             'Objednavky
-            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Purchase", "")) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
+            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Purchase", 0)) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
                 ParamsValue(Params, "SystemName") = "Purchase"
                 If ClosePeriod(Params) = False Then Exit Function
             End If
             'Vydane fak
-            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Sales", "")) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
+            If CInt(pSAFConnect.GetOption(0, "DateFixed", "Sales", 0)) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
                 ParamsValue(Params, "SystemName") = "Sales"
                 If ClosePeriod(Params) = False Then Exit Function
             End If
             'Majetek
-            If CInt(pSAFConnect.GetOption(0, "DateFixed", "CapitalAssets", "")) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
+            If CInt(pSAFConnect.GetOption(0, "DateFixed", "CapitalAssets", 0)) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
                 ParamsValue(Params, "SystemName") = "CapitalAssets"
                 If ClosePeriod(Params) = False Then Exit Function
             End If
             'Vyrobni zakazky
-            If CInt(pSAFConnect.GetOption(0, "DateFixed", "BookingOrder", "")) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
+            If CInt(pSAFConnect.GetOption(0, "DateFixed", "BookingOrder", 0)) < CDate(ParamsValue(Params, "CloseDate")).ToOADate Then
                 ParamsValue(Params, "SystemName") = "BookingOrder"
                 If ClosePeriod(Params) = False Then Exit Function
             End If
