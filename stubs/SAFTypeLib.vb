@@ -410,28 +410,18 @@ Namespace SAFTypeLib
         Implements ISAFConnect
 
         Private ReadOnly mServer As SAFServer
-        Private ReadOnly mUserID As Integer
         Private ReadOnly mAttributes As New Dictionary(Of Integer, Object)
 
         Public Property DBType As DBTypeEnum = DBTypeEnum.MSSQL Implements ISAFConnect.DBType
+        Public ReadOnly Property Parent As ISAFServer Implements ISAFConnect.Parent
+        Public ReadOnly Property UserID As Integer Implements ISAFConnect.UserID
 
         Public Sub New(ByVal Server As SAFServer, ByVal UserID As Integer)
             mServer = Server
-            mUserID = UserID
+            Parent = Server
+            Me.UserID = UserID
             Server.LastConnect = Me
         End Sub
-
-        Public ReadOnly Property Parent As ISAFServer Implements ISAFConnect.Parent
-            Get
-                Return mServer
-            End Get
-        End Property
-
-        Public ReadOnly Property UserID As Integer Implements ISAFConnect.UserID
-            Get
-                Return mUserID
-            End Get
-        End Property
 
         ''' <summary>A store that the host fills; 8 is the user's language.</summary>
         Public Property Attributes(ByVal Attr As ISAFConnectAttributeEnum) As Object Implements ISAFConnect.Attributes
@@ -494,26 +484,15 @@ Namespace SAFTypeLib
     Public Class SAFField
         Implements ISAFField
 
-        Private ReadOnly mName As String
-        Private ReadOnly mFType As Integer
-
         Public Sub New(ByVal Name As String, ByVal FType As Integer)
-            mName = Name
-            mFType = FType
+            Me.Name = Name
+            Me.FType = FType
         End Sub
 
         Public ReadOnly Property Name As String Implements ISAFField.Name
-            Get
-                Return mName
-            End Get
-        End Property
 
         ''' <summary>1000 for a link to another table's record, else 0.</summary>
         Public ReadOnly Property FType As Integer Implements ISAFField.FType
-            Get
-                Return mFType
-            End Get
-        End Property
 
     End Class
 
