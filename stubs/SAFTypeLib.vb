@@ -279,10 +279,6 @@ Namespace SAFTypeLib
             Return names
         End Function
 
-        Friend Function TableExists(ByVal Name As String) As Boolean
-            Return TableNames().Exists(Function(t) String.Equals(t, Name, StringComparison.OrdinalIgnoreCase))
-        End Function
-
         ''' <summary>A command of the rewritten SQL, with the values as parameters @p0, @p1, ...</summary>
         Friend Function Run(ByVal SQL As String, ParamArray Values() As Object) As SqliteCommand
             Dim cmd As SqliteCommand = Connection.CreateCommand()
@@ -610,8 +606,9 @@ Namespace SAFTypeLib
                     result.Add(New SAFField(c, 0))
                 Next
                 If mTable <> "" Then
+                    Dim tables As List(Of String) = mServer.TableNames()
                     For Each c As String In mColumns
-                        If Len(c) > 2 AndAlso Left(c, 2) = "ID" AndAlso mServer.TableExists(Mid(c, 3)) Then result.Add(New SAFField(Mid(c, 3), 1000))
+                        If Len(c) > 2 AndAlso Left(c, 2) = "ID" AndAlso tables.Exists(Function(t) t = Mid(c, 3)) Then result.Add(New SAFField(Mid(c, 3), 1000))
                     Next
                 End If
                 Return result
