@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports Xunit
 Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
@@ -8,11 +7,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 ''' The jobs that need no server, called as the server calls them.
 ''' </summary>
 Public Class PlainJobsTests
-
-    Public Sub New()
-        System.Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
-        System.Threading.Thread.CurrentThread.CurrentUICulture = CultureInfo.InvariantCulture
-    End Sub
+    Inherits CultureFixedTest
 
     <Fact>
     Public Sub Bin2FileAndFile2BinRoundTripBytesAndText()

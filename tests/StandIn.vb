@@ -2,17 +2,28 @@ Imports System.Globalization
 Imports SAFTypeLib
 
 ''' <summary>
+''' Each test runs in the invariant culture, whatever the machine's.
+''' </summary>
+Public MustInherit Class CultureFixedTest
+
+    Protected Sub New()
+        System.Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        System.Threading.Thread.CurrentThread.CurrentUICulture = CultureInfo.InvariantCulture
+    End Sub
+
+End Class
+
+''' <summary>
 ''' A fresh stand-in server over an in-memory database for each test, with user 1 connected in
-''' English, as the ERP server hands them to the module; the culture is fixed.
+''' English, as the ERP server hands them to the module.
 ''' </summary>
 Public MustInherit Class StandInTest
+    Inherits CultureFixedTest
 
     Protected ReadOnly Server As SAFServer
     Protected ReadOnly Conn As SAFConnect
 
     Protected Sub New()
-        System.Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
-        System.Threading.Thread.CurrentThread.CurrentUICulture = CultureInfo.InvariantCulture
         Server = New SAFServer(":memory:")
         Conn = New SAFConnect(Server, 1)
         Conn.Attributes(8) = SAFLanguageEnum.SL_ENG
