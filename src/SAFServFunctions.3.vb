@@ -342,6 +342,7 @@ NoPrice:
         ElseIf tRS4.EOF And tPriceCut Then
             tPriceCut = False
             GoTo OtherPrice
+        ElseIf tRS4.EOF Then
         Else
             GetCompanyPrice = tRS4.Field("Price")
 

@@ -148,7 +148,7 @@ Partial Public Module SAFServFunctions
                 For i = 0 To UBound(spltStr)
                     ' Even-indexed parts of the split lie outside quotes. The last part is
                     ' accepted too, so text after an unclosed quote counts as outside.
-                    If lPos > lPos1 + i And lPos <= lPos1 + Len(spltStr(i)) + i Then
+                    If lPos >= lPos1 + i And lPos < lPos1 + Len(spltStr(i)) + i Then
                         'out specified starting position is in between, verify if the initial string was odd or it is the last one is even
                         If i Mod 2 = 0 Or i = UBound(spltStr) Then
                             'in this case we found the specified string appears between qutes
@@ -156,7 +156,7 @@ Partial Public Module SAFServFunctions
                             Exit For
                         Else
                             'we have found the string between two quotes, look for the occurence after the quote
-                            lPos = InStr(lPos1 + Len(spltStr(i)) + 1, pOrigStr, pSearch, CompareMethod.Text)
+                            lPos = InStr(lPos1 + Len(spltStr(i)) + i + 1, pOrigStr, pSearch, CompareMethod.Text)
                         End If
                     End If
                     ' If the re-search found nothing, lPos is 0, no later part matches and the

@@ -262,7 +262,7 @@ As String
             CheckUniqueFields = .SAFConnect.Parent.Translate("Code", SAFCode) & " (" & _
             CStr(.Field("Code")) & ") - " & _
             .SAFConnect.Parent.Translate("Err_MustBeUnique", SAFCode)
-        ElseIf CStr(OBJ.Field("DXCode")) = CStr(.Field("DXCode")) Then
+        ElseIf InStr(SQLCampos, "DXCode") > 0 AndAlso CStr(OBJ.Field("DXCode")) = CStr(.Field("DXCode")) Then
             CheckUniqueFields = .SAFConnect.Parent.Translate("DXCode", SAFCode) & " (" & _
             CStr(.Field("DXCode")) & ") - " & _
             .SAFConnect.Parent.Translate("Err_MustBeUnique", SAFCode)

@@ -122,6 +122,7 @@ Partial Public Module SAFServFunctions
 
                 'Need to return just a list of IDs for the the table name specified
                 If IDListOnly Then
+                    sTableList = ""
                     FCondition = Replace(FCondition, "#.", "", , , CompareMethod.Text)
 
                     FilterRs = SAFConnect.Parent.InitObject(SAFType, , FCondition, "ID", SAFRecordSetType.SORSETOPTION_OPTIONREADONLY)
@@ -132,7 +133,6 @@ Partial Public Module SAFServFunctions
                             ArrIndex += 1
                             FilterRs.NextRec()
                         End While
-                        ' Any IDs already in sTableList are kept in front of this table's IDs.
                         sTableList = sTableList & "," & Join(ArrTables, ",")
                         FilterRs = Nothing
                     End If

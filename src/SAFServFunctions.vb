@@ -397,7 +397,7 @@ L_Exit:
 500:                End If
 
 530:                ObjTmp = CType(SAFConn.Parent, SAFTypeLib.ISAFServer).InitObject( _
-                        "SELECT A.Code, " & If(dTmp = "EREmployee", "A.SurName", "A.Name") & ", A.DXCode, '" & RegName & _
+                        "SELECT A.Code, " & If(dTmp = "EREmployee", "A.SurName AS Name", "A.Name") & ", A.DXCode, '" & RegName & _
                         "' AS RegName FROM " & dTmp & " A WHERE A.ID IN(" & s & ")", "", "", "", _
                         SAFTypeLib.SAFRecordSetType.SAFOBJECT_LIST)
 

@@ -355,6 +355,7 @@ Namespace SAFTypeLib
         Public Function InitObject(ByVal Source As String, Optional ByVal Fields As String = "", Optional ByVal Filter As String = "",
                                    Optional ByVal Order As String = "", Optional ByVal RSType As SAFRecordSetType = SAFRecordSetType.SAFOBJECT_NORMAL) As ISAFObject Implements ISAFServer.InitObject
             Dim obj As SAFObject
+            If Trim(Source) = "" Then Return Nothing
             If Regex.IsMatch(Source, "^\s*SELECT\b", RegexOptions.IgnoreCase) Then
                 obj = New SAFObject(Me, "", Source, "", False)
             Else

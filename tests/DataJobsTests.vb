@@ -82,8 +82,8 @@ Public Class DataJobsTests
     <Fact>
     Public Sub GetCompanyPriceFindsTheCompanysPrice()
         Exec("INSERT INTO GRArticle (ID, IDGRArticlePriceCat) VALUES (1, 6)",
-             "INSERT INTO GRCompany (ID, IDGRPriceList, IDGRCompanyPriceCat) VALUES (1, 10, 0), (2, 0, 5), (3, 20, 0)",
-             "INSERT INTO GRPriceList (ID, IDFirst, BeginDate) VALUES (10, 0, '2026-01-01T00:00:00'), (20, 10, '2026-01-01T00:00:00')",
+             "INSERT INTO GRCompany (ID, IDGRPriceList, IDGRCompanyPriceCat) VALUES (1, 10, 0), (2, 0, 5), (3, 20, 0), (4, 30, 0)",
+             "INSERT INTO GRPriceList (ID, IDFirst, BeginDate) VALUES (10, 0, '2026-01-01T00:00:00'), (20, 10, '2026-01-01T00:00:00'), (30, 0, '2026-01-01T00:00:00')",
              "INSERT INTO GRPriceListRel (IDGRPriceList, IDGRArticle, Price, BeginDate) VALUES (10, 1, 100, '2026-01-01T00:00:00'), (10, 1, 110, '2026-07-01T00:00:00')",
              "INSERT INTO GRPriceCatRel (IDGRPriceList, IDGRArticlePriceCat, IDGRCompanyPriceCat, PriceCut) VALUES (10, 6, 5, -10)")
         Assert.Equal(100D, GetCompanyPrice(Conn, 1, 1, #6/1/2026#))
@@ -91,6 +91,7 @@ Public Class DataJobsTests
         Assert.Equal(90D, GetCompanyPrice(Conn, 1, 2, #6/1/2026#))
         Assert.Equal(100D, GetCompanyPrice(Conn, 1, 3, #6/1/2026#))
         Assert.Equal(0D, GetCompanyPrice(Conn, 1, 1, #6/1/2025#))
+        Assert.Equal(0D, GetCompanyPrice(Conn, 1, 4, #6/1/2026#))
     End Sub
 
     <Fact>
@@ -150,6 +151,7 @@ Public Class DataJobsTests
         Assert.False(ExistsTable(Conn, "NoSuchTable"))
         Assert.True(RunQuery(Conn, "SELECT * FROM GRArticle WHERE ID = 1"))
         Assert.False(RunQuery(Conn, "SELECT * FROM NoSuchTable"))
+        Assert.False(RunQuery(Conn, ""))
     End Sub
 
     <Fact>

@@ -57,6 +57,7 @@ Public Class PlainJobsTests
     Public Sub InWhereStrSkipsQuotedText()
         Assert.Equal(15, InWhereStr("a = 'x and y' and b", "and"))
         Assert.Equal(15, InWhereStr("a = ""x and y"" and b", "AND"))
+        Assert.Equal(20, InWhereStr("a ""b"" ""c"" ""ANDAND"" AND", "AND"))
         Assert.Equal(3, InWhereStr("a and b", "and"))
         Assert.Equal(0, InWhereStr("a = 'x and y'", "and"))
     End Sub

@@ -62,10 +62,11 @@ Public Class RecordJobsTests
 
     <Fact>
     Public Sub FillCodesWritesTheCodesOfTheListedRecords()
-        Exec("CREATE TABLE DPStockRep (ID INTEGER PRIMARY KEY, DRStoreIDs TEXT, StoreCodes TEXT, DocIDs TEXT)",
+        Exec("CREATE TABLE DPStockRep (ID INTEGER PRIMARY KEY, DRStoreIDs TEXT, StoreCodes TEXT, DocIDs TEXT, WorkerIDs TEXT, WorkerCodes TEXT)",
              "CREATE TABLE BPStockRep (ID INTEGER PRIMARY KEY, DRStoreIDs TEXT, StoreCodes TEXT, StoreCUse INTEGER)",
              "INSERT INTO DRStore (ID, Code, Name) VALUES (1, 'S1', 'Main'), (2, 'S''2', 'Side'), (3, 'S3', 'Other')",
-             "INSERT INTO DPStockRep VALUES (1, '1, 2, x', 'old', '1'), (2, '', 'old', '')",
+             "INSERT INTO EREmployee (ID, Code, SurName) VALUES (1, 'E1', 'Smith')",
+             "INSERT INTO DPStockRep VALUES (1, '1, 2, x', 'old', '1', '1', 'old'), (2, '', 'old', '', '', 'old')",
              "INSERT INTO BPStockRep VALUES (1, '3', '', 0), (2, ' ', 'old', 1)")
         Assert.True(FillCodes(Server.InitObject("DPStockRep", , "ID = 1")))
         Assert.Equal("S1, S'2", CStr(Value("SELECT StoreCodes FROM DPStockRep WHERE ID = 1")))
@@ -79,6 +80,7 @@ Public Class RecordJobsTests
         Exec("INSERT INTO SAFUserOption (IDSAFUser, Category, Name, OptValue) VALUES (1, 'Reports', 'FillParameters', 'Name')")
         Assert.True(FillCodes(Server.InitObject("DPStockRep", , "ID = 1")))
         Assert.Equal("Main, Side", CStr(Value("SELECT StoreCodes FROM DPStockRep WHERE ID = 1")))
+        Assert.Equal("Smith", CStr(Value("SELECT WorkerCodes FROM DPStockRep WHERE ID = 1")))
     End Sub
 
     <Fact>
@@ -182,22 +184,29 @@ Public Class RecordJobsTests
         Assert.Null(CheckUniqueFields(Server.InitObject("GRArticle", , "ID = 4")))
         Assert.Null(CheckUniqueFields(Server.InitObject("GRArticle", , "ID = 5")))
         Assert.Null(CheckUniqueFields(Server.NewObject("GRArticle")))
+        Exec("INSERT INTO GRReport (ID, Code, SAFIndex) VALUES (3, 'R3', 'SAFZ'), (4, 'R4', 'SAFZ')")
+        Assert.Equal("SAFIndex (SAFZ) - Err_MustBeUnique", CheckUniqueFields(Server.InitObject("GRReport", , "ID = 4")))
     End Sub
 
     <Fact>
     Public Sub GetTableFilterReadsTheUsersRights()
         Exec("INSERT INTO GRArticle (ID, IDGRUnit) VALUES (3, 1), (4, 2), (5, 1)",
+             "INSERT INTO GRCompany (ID) VALUES (1), (2), (3)",
+             "INSERT INTO GRCompContPerson (ID, IDGRCompany) VALUES (10, 1), (11, 2), (12, 3)",
              "INSERT INTO SAFURights (IDSAFUser, ObjectName, Category, FCondition) VALUES " &
-             "(1, 'GRArticle', 'REGISTER', '#.IDGRUnit = #UID'), (1, 'GRUnit', 'REGISTER', 'EXCL #.ID = 99'), (2, 'GRArticle', 'REGISTER', '')")
+             "(1, 'GRArticle', 'REGISTER', '#.IDGRUnit = #UID'), (1, 'GRCompany', 'REGISTER', '#.ID IN (1, 3)'), (1, 'GRUnit', 'REGISTER', 'EXCL #.ID = 99'), (2, 'GRArticle', 'REGISTER', '')")
         ParamsValue(Server.TableInfos, "GRArticle", "isRegister") = True
         ParamsValue(Server.TableInfos, "GRUnit", "isRegister") = True
         ParamsValue(Server.TableInfos, "DRStockReserve", "SecCategory") = "REGISTER"
         ParamsValue(Server.TableInfos, "DRStockReserve", "SecObject") = "GRArticle"
+        ParamsValue(Server.TableInfos, "GRCompContPerson", "SecCategory") = "REGISTER"
+        ParamsValue(Server.TableInfos, "GRCompContPerson", "SecObject") = "GRCompany"
         Assert.Equal("IDGRUnit = 1", GetTableFilter(Conn, "GRArticle"))
         Assert.Equal("A.IDGRUnit = 1", GetTableFilter(Conn, "GRArticle", , "A"))
         Assert.Equal("3,5", GetTableFilter(Conn, "GRArticle", True))
         Assert.Equal("SELECT A23.ID FROM GRArticle A23 WHERE IDGRUnit = 1", GetTableFilter(Conn, "GRArticle", , , True))
         Assert.Equal("IDGRArticle in(3,5)", GetTableFilter(Conn, "DRStockReserve"))
+        Assert.Equal("10,12", GetTableFilter(Conn, "GRCompContPerson", True))
         Dim exclusive As Boolean
         Assert.Equal("0", GetTableFilter(Conn, "GRUnit", True, , , exclusive))
         Assert.True(exclusive)
