@@ -120,7 +120,7 @@ Partial Public Module SAFServFunctions
         End If
 
         ' An anchor at or below OA day 2 means no usable amortization date. In that case every row
-        ' is stepped from the first one.
+        ' but an amortization run is stepped from the first one.
         If CLastDepreciAmortizing > Date.FromOADate(2) Then
             ' This builds one aggregated row for everything up to the anchor date. Movements count
             ' as zero, consumptions are subtracted, and amortization runs reduce only the
@@ -170,6 +170,7 @@ Partial Public Module SAFServFunctions
                 SQLCode = "select r.*, r.docname as DName, r.depreciationrate as DRate from cadocrow r" & SQLHelp & _
                         " where r.idcrcapitalassets=" & IDCRCapitalAssets & _
                         " and r.docdate<=" & SQLDate(DocDate, False, False) & _
+                        " and r.docname<>'CDAmortizing'" & _
                         " order by r.docdate, r.id"
             End If
         Else
@@ -178,7 +179,8 @@ Partial Public Module SAFServFunctions
 
 
                 ' Rows are taken only if they come before the given document row. That means
-                ' earlier dates except the row itself, or the same date with a lower ID.
+                ' earlier dates except the row itself, or the same date with a lower ID, leaving
+                ' out amortization runs of that date.
                 SQLCode = "SELECT Y.* FROM (" & _
                             "SELECT X.*, S.DocName AS DName, R2.DepreciationRate AS DRate, S.Quantity AS CQ, S.BaseQuantity AS BQ, S.BasicCost AS BasicCostB, S.BasicCostRef AS BasicCostR, S.DepreciatedCost AS DepreciatedCostB, S.DepreciatedCostRef AS DepreciatedCostR" & _
                             " FROM (CADocRow X" & SQLHelp & _
@@ -190,7 +192,7 @@ Partial Public Module SAFServFunctions
                             " and (r.docdate<" & SQLDate(DocDate, False, False) & _
                                 " and r.id<>" & IDCADocRow & _
                             " or r.docdate=" & SQLDate(DocDate, False, False) & _
-                                " and r.id<" & IDCADocRow & "))" & _
+                                " and r.id<" & IDCADocRow & " and r.docname<>'CDAmortizing'))" & _
                             " y order by y.docdate, y.id"
 
             Else
@@ -199,7 +201,7 @@ Partial Public Module SAFServFunctions
                         " and (r.docdate<" & SQLDate(DocDate, False, False) & _
                                 " and r.id<>" & IDCADocRow & _
                             " or r.docdate=" & SQLDate(DocDate, False, False) & _
-                                " and r.id<" & IDCADocRow & ")" & _
+                                " and r.id<" & IDCADocRow & " and r.docname<>'CDAmortizing')" & _
                         " order by r.docdate, r.id"
             End If
 

@@ -128,8 +128,10 @@ NoError:
 		
 		For i = 0 To keys.Length - 1
 			If IsNothing(lPa) Then Return 0
-			lPa = lPa.Item(keys(i))
+			lPa = TryCast(lPa.Item(keys(i)), ISAFParams)
 		Next
+		' A missing entry or a plain value at the end of the path counts 0.
+		If IsNothing(lPa) Then Return 0
 		
 		ParamsCount = lPa.Count
 	End Function

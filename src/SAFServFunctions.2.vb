@@ -76,6 +76,7 @@ Partial Public Module SAFServFunctions
             End If
 
             'Kontrola neucetnich dokladu
+            pErr = safStrings.str_systemAccounting
             pObj = pSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM BBooking WHERE IsCertified=0 AND DealDate<" & SQLDate(ParamsValue(Params, "CloseDate"), False, False))
             If CInt(pObj.Field("C")) > 0 Then
                 If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyBookings, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then

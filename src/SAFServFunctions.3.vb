@@ -338,8 +338,9 @@ NoPrice:
         tIDGRPriceList = CheckPriceListDate(pSAFConnect, pDate, tIDGRPriceList)
         If tIDGRPriceListOld <> tIDGRPriceList And tIDGRPriceList <> 0 Then GoTo ReadPrice
 
-        If tIDGRPriceList = 0 Then
-        ElseIf tRS4.EOF And tPriceCut Then
+        ' A price-cut list with no price, or not valid on pDate, gives way to the other lists.
+        If tIDGRPriceList = 0 And Not tPriceCut Then
+        ElseIf (tIDGRPriceList = 0 Or tRS4.EOF) And tPriceCut Then
             tPriceCut = False
             GoTo OtherPrice
         ElseIf tRS4.EOF Then

@@ -38,7 +38,8 @@ Partial Public Module SAFServFunctions
             End If
             sSessionName = CStr(obj.Attributes(ISAFObjectAttributeEnum.enumObjectName))
             oAuxObj = CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).InitObject(sSessionName, "", "ID = " & lTargetID, "", SAFRecordSetType.enumDynamicRecordSet)
-            If oAuxObj Is Nothing Then GoTo AdvReets
+            ' A missing target stops the merge before anything is changed.
+            If oAuxObj Is Nothing OrElse oAuxObj.EOF Then GoTo AdvReets
             ' Option Compare Text makes this comparison case-insensitive, so it also matches
             ' "GRArticle".
             If sSessionName = "GRARTICLE" Then
@@ -124,6 +125,8 @@ Partial Public Module SAFServFunctions
             'Errors were not raised
             sRes = CStr(obj.Attributes(ISAFObjectAttributeEnum.enumErrDescription))
             If sRes <> "" Then GoTo AdvReets
+            ' Later failures report the generic text again.
+            sRes = CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
 
             ' User options that point at the old ID are redirected to the target.
             If ReplaceOptionLinks(obj.SAFConnect, sSessionName, ObjID, lTargetID) = False Then GoTo AdvReets

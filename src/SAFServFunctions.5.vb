@@ -7,7 +7,7 @@ Partial Public Module SAFServFunctions
     ''' only when DivThreshold is non-zero and a row exists for exactly that ChangeDate. Earlier
     ''' rates are not used.
     ''' </summary>
-    Public Function CurRate(ByVal mSAFConnect As ISAFConnect, ByVal curID As Integer, Optional ByVal RateDate As Date = Nothing) As Double
+    Public Function CurRate(ByVal mSAFConnect As ISAFConnect, ByVal curID As Integer, Optional ByVal RateDate As Date = #1/1/1900#) As Double
         Dim rs As ISAFObject
 
         CurRate = 0

@@ -177,7 +177,8 @@ SubError:
            ' magnitude, and the prefix is added at the end.
            bNegative = ConvertedSum < 0
            ConvertedSum = System.Math.Abs(ConvertedSum)
-           ' Amounts below 1 write "null " in place of the integer words in every language.
+           ' Amounts below 1 write "zero " in English and "null " in the other languages in place of
+           ' the integer words.
            If ConvertedSum > 0.99 Then
                dPart = Int(ConvertedSum / 1000000000)
                If dPart > 0 Then
@@ -274,7 +275,7 @@ SubError:
                dPart = Int(ConvertedSum - (dBillions * 1000000000 + iMill * 1000000 + iThou * 1000))
                sRet = sRet & BigIntegerAsText(dPart, "", ConvLang)
            Else
-               sRet = sRet & "null "
+               sRet = sRet & If(ConvLang = "ENG", "zero ", "null ")
            End If
 
            ' Kopikad - tuleb lahutada var.txt sisestatud kysnumber (f*1000000000+iMill*1000000+iThou*1000)

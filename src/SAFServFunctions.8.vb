@@ -272,10 +272,11 @@ As String
             .SAFConnect.Parent.Translate("Err_MustBeUnique", SAFCode)
         End If
     End With
+    Exit Function
     
-' Any error after On Error GoTo ErrField also returns Nothing instead of a message.
+' Any error after On Error GoTo ErrField returns its description, so a failed check never passes.
 ErrField:
-    
+    CheckUniqueFields = Err.Description
     
 End Function
 

@@ -23,7 +23,7 @@ Partial Public Module SAFServFunctions
         Dim ArrTables() As String : Dim ArrIndex As Integer = 0
         Dim sFromList As String = ""
 
-        On Error GoTo ErrExit
+        On Error GoTo ErrDeny
 
         ' Non-SQL servers get a filter only when the read-only security override is set; otherwise
         ' the result is empty.
@@ -115,6 +115,8 @@ Partial Public Module SAFServFunctions
                         sTableList = Join(ArrTables, ",")
                         FilterRs = Nothing
                     End If
+                    ' No matching rows give in(NULL), which matches no row.
+                    If sTableList = "" Then sTableList = "NULL"
 
                     FCondition = IDCol & " in(" & sTableList & ")"
                 End If
@@ -176,11 +178,15 @@ Partial Public Module SAFServFunctions
         End If
 
 ErrExit:
-        ' Every path ends here, including normal completion and errors. An empty filter with the
-        ' exclusive flag becomes "0", which means no rows apply.
+        ' Every path but an error ends here. An empty filter with the exclusive flag becomes "0",
+        ' which means no rows apply.
         If GetTableFilter = "" Then
             If ExclusiveFilter Then GetTableFilter = "0"
         End If
+        Exit Function
+ErrDeny:
+        ' An error gives "0" too, so a failed lookup or query never drops the user's filter.
+        GetTableFilter = "0"
     End Function
 
 End Module

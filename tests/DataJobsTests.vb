@@ -83,7 +83,8 @@ Public Class DataJobsTests
     Public Sub GetCompanyPriceFindsTheCompanysPrice()
         Exec("INSERT INTO GRArticle (ID, IDGRArticlePriceCat) VALUES (1, 6)",
              "INSERT INTO GRCompany (ID, IDGRPriceList, IDGRCompanyPriceCat) VALUES (1, 10, 0), (2, 0, 5), (3, 20, 0), (4, 30, 0)",
-             "INSERT INTO GRPriceList (ID, IDFirst, BeginDate) VALUES (10, 0, '2026-01-01T00:00:00'), (20, 10, '2026-01-01T00:00:00'), (30, 0, '2026-01-01T00:00:00')",
+             "INSERT INTO GRCompany (ID, IDGRPriceList, IDGRPriceListC) VALUES (5, 10, 40)",
+             "INSERT INTO GRPriceList (ID, IDFirst, BeginDate) VALUES (10, 0, '2026-01-01T00:00:00'), (20, 10, '2026-01-01T00:00:00'), (30, 0, '2026-01-01T00:00:00'), (40, 0, '2027-01-01T00:00:00')",
              "INSERT INTO GRPriceListRel (IDGRPriceList, IDGRArticle, Price, BeginDate) VALUES (10, 1, 100, '2026-01-01T00:00:00'), (10, 1, 110, '2026-07-01T00:00:00')",
              "INSERT INTO GRPriceCatRel (IDGRPriceList, IDGRArticlePriceCat, IDGRCompanyPriceCat, PriceCut) VALUES (10, 6, 5, -10)")
         Assert.Equal(100D, GetCompanyPrice(Conn, 1, 1, #6/1/2026#))
@@ -92,6 +93,8 @@ Public Class DataJobsTests
         Assert.Equal(100D, GetCompanyPrice(Conn, 1, 3, #6/1/2026#))
         Assert.Equal(0D, GetCompanyPrice(Conn, 1, 1, #6/1/2025#))
         Assert.Equal(0D, GetCompanyPrice(Conn, 1, 4, #6/1/2026#))
+        ' A price-cut list not yet valid gives way to the company's own list.
+        Assert.Equal(100D, GetCompanyPrice(Conn, 1, 5, #6/1/2026#))
     End Sub
 
     <Fact>
@@ -219,8 +222,17 @@ Public Class DataJobsTests
         Assert.Equal(1.0, quantity)
         Assert.Equal(1, lastRow)
 
+        ' Amortization runs dated on the day asked for are left out, with or without an earlier run,
+        ' by date or by document row (the zero rebuildings only name a later row of that day).
         Exec("INSERT INTO CADocRow (ID, DocName, DocDate, IDCRCapitalAssets, DepreciatedCost, DepreciationRate) " &
-             "VALUES (2, 'CDAmortizing', '2026-02-28T00:00:00', 1, 500, 20)")
+             "VALUES (2, 'CDAmortizing', '2026-02-28T00:00:00', 1, 500, 20), (3, 'CDRebuilding', '2026-02-28T00:00:00', 1, 0, 20), " &
+             "(4, 'CDAmortizing', '2026-04-30T00:00:00', 1, 200, 20), (5, 'CDRebuilding', '2026-04-30T00:00:00', 1, 0, 20)")
+        Assert.True(CountCABalance(Conn, 1, 0, #2/28/2026#, basic, basicRef, depreciated, depreciatedRef, rate, amount, amountRef, quantity, lastRow))
+        Assert.Equal(12000D, depreciated)
+        Assert.True(CountCABalance(Conn, 1, 3, , basic, basicRef, depreciated, depreciatedRef, rate, amount, amountRef, quantity, lastRow))
+        Assert.Equal(12000D, depreciated)
+        Assert.True(CountCABalance(Conn, 1, 5, , basic, basicRef, depreciated, depreciatedRef, rate, amount, amountRef, quantity, lastRow))
+        Assert.Equal(11300D, depreciated)
         Assert.True(CountCABalance(Conn, 1, 0, #4/30/2026#, basic, basicRef, depreciated, depreciatedRef, rate, amount, amountRef, quantity, lastRow))
         Assert.Equal(12000D, basic)
         Assert.Equal(11300D, depreciated)

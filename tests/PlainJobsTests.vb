@@ -97,7 +97,7 @@ Public Class PlainJobsTests
         Assert.Equal("miinus Kaks krooni ja 10 senti", VerbalSum(-2.1, "EST", "EEK"))
         Assert.Equal("Piecpadsmit LVL un 50 ", VerbalSum(15.5, "LAT", "LVL"))
         Assert.Equal("- Trys šimtai EUR ir 07 ", VerbalSum(-300.07, "LIT", "EUR"))
-        Assert.Equal("Null euros and 50 cents", VerbalSum(0.5, "ENG", "EUR"))
+        Assert.Equal("Zero euros and 50 cents", VerbalSum(0.5, "ENG", "EUR"))
     End Sub
 
     <Fact>

@@ -138,6 +138,8 @@ Public Class RecordJobsTests
         Assert.Equal(0L, Value("SELECT COUNT(*) FROM SAFLog"))
         Assert.True(AggrRec(Server.InitObject("GRBankAccount"), 2, p))
         ParamsValue(p, "TargetID") = 9
+        Assert.False(AggrRec(Server.InitObject("GRBankAccount"), 2, p))
+        Assert.Equal(2L, Value("SELECT COUNT(*) FROM VBalanceBank WHERE IDGRBankAccount = 2"))
         Assert.False(AggrRec(Server.InitObject("GRBankAccount"), 7, p))
         Assert.Equal("Err_AggrRec - Err_TargetNotFound", CStr(ParamsValue(p, "ErrText")))
     End Sub
@@ -186,6 +188,8 @@ Public Class RecordJobsTests
         Assert.Null(CheckUniqueFields(Server.NewObject("GRArticle")))
         Exec("INSERT INTO GRReport (ID, Code, SAFIndex) VALUES (3, 'R3', 'SAFZ'), (4, 'R4', 'SAFZ')")
         Assert.Equal("SAFIndex (SAFZ) - Err_MustBeUnique", CheckUniqueFields(Server.InitObject("GRReport", , "ID = 4")))
+        ' A record whose uniqueness query fails gets a message, not the all-clear.
+        Assert.NotNull(CheckUniqueFields(Server.InitObject("SELECT * FROM GRArticle WHERE ID = 1")))
     End Sub
 
     <Fact>
@@ -212,6 +216,11 @@ Public Class RecordJobsTests
         Assert.True(exclusive)
         Assert.Equal("", GetTableFilter(Conn, "GDocument"))
         Assert.Equal("", GetTableFilter(New SAFConnect(Server, 2), "GRArticle"))
+        ' A filter that fails denies every row; one that matches no company lets no contact person through.
+        Exec("INSERT INTO SAFURights (IDSAFUser, ObjectName, Category, FCondition) VALUES (3, 'GRArticle', 'REGISTER', '#.NoSuchColumn = 1'), (3, 'GRCompany', 'REGISTER', '#.ID = 99')")
+        Dim other As New SAFConnect(Server, 3)
+        Assert.Equal("0", GetTableFilter(other, "GRArticle", True))
+        Assert.Equal("IDGRCompany in(NULL)", GetTableFilter(other, "GRCompContPerson"))
     End Sub
 
     <Fact>
