@@ -1,4 +1,4 @@
-' Stand-in for the server objects' module whose values SAFServFunctions.8.vb imports.
+' Stand-in for the server objects' module whose values SAFServFunctions.SortAndUnique.vb imports.
 Namespace Mellaria.SAF
 
     Public Module ServObjHistory
