@@ -1,7 +1,6 @@
 Option Compare Text
 
 Imports SAFTypeLib
-Imports SAFVB6Helper
 
 Partial Public Module SAFServFunctions
 

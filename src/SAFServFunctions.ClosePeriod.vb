@@ -1,8 +1,6 @@
 Option Compare Text
 
 Imports SAFTypeLib
-Imports vb = Microsoft.VisualBasic
-Imports System.Text
 Imports System.IO
 
 Partial Public Module SAFServFunctions

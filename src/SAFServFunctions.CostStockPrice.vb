@@ -1,12 +1,7 @@
 Option Compare Text
 
 Imports SAFVB = Microsoft.VisualBasic
-Imports System
-Imports Microsoft.Win32
-Imports System.Data
-Imports System.Runtime.InteropServices
 Imports SAFTypeLib
-Imports Mellaria.SAF.ServFunctions.SAFVB6Helper
 
 Partial Public Module SAFServFunctions
 

@@ -1,8 +1,5 @@
 Option Compare Text
 
-Imports System.Runtime.InteropServices
-Imports CURRENT = Mellaria.SAF.ServFunctions.SAFServFunctions
-
 Partial Public Module SAFServFunctions
 
 

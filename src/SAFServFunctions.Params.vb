@@ -1,9 +1,7 @@
 Option Compare Text
 Option Strict Off
 Option Explicit On
-Imports Mellaria
 Imports SAFTypeLib
-Imports SAFVB6Helper
 
 Partial Public Module SAFServFunctions
 

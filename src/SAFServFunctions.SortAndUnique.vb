@@ -1,6 +1,5 @@
 Option Compare Text
 
-Imports System.Diagnostics.CodeAnalysis
 Imports Mellaria.SAF.ServObjHistory
 
 Partial Public Module SAFServFunctions

@@ -3,7 +3,6 @@ Option Strict Off
 Option Explicit On
 
 Imports Mellaria.SAF.VB6Helper.VB6Helper
-Imports System
 Imports SAFTypeLib
 Partial Public Module SAFServFunctions
 
