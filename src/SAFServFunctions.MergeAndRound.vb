@@ -27,17 +27,17 @@ Partial Public Module SAFServFunctions
         On Error GoTo AdvReets
         ' Preset to the generic failure text so that every jump to AdvReets reports an error. It
         ' is cleared only on the success path.
-        sRes = CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
+        sRes = obj.SAFConnect.Parent.Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
         lTargetID = CInt(ParamsValue(Params, "TargetID"))
         If obj Is Nothing Or ObjID = 0 Or lTargetID = 0 Then GoTo AdvReets
         ' Merging a record into itself is a no-op that still counts as success.
         If ObjID <> lTargetID Then
             If obj.Find("ID = " & ObjID, SAFFindDirectionEnum.enumFindFirst) = False Then
-                sRes = sRes & " - " & CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_TargetNotFound", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
+                sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_TargetNotFound", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
                 GoTo AdvReets
             End If
             sSessionName = CStr(obj.Attributes(ISAFObjectAttributeEnum.enumObjectName))
-            oAuxObj = CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).InitObject(sSessionName, "", "ID = " & lTargetID, "", SAFRecordSetType.enumDynamicRecordSet)
+            oAuxObj = obj.SAFConnect.Parent.InitObject(sSessionName, "", "ID = " & lTargetID, "", SAFRecordSetType.enumDynamicRecordSet)
             ' A missing target stops the merge before anything is changed.
             If oAuxObj Is Nothing OrElse oAuxObj.EOF Then GoTo AdvReets
             ' Option Compare Text makes this comparison case-insensitive, so it also matches
@@ -46,16 +46,16 @@ Partial Public Module SAFServFunctions
                 If Not oAuxObj.EOF Then
                     'The same owner and the same type are required
                     If CInt(oAuxObj.Field("IDGRUnit")) <> CInt(obj.Field("IDGRUnit")) Then
-                        sRes = sRes & " - " & CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_DiffUnits", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
+                        sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_DiffUnits", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
                         GoTo AdvReets
                     End If
                     If CStr(oAuxObj.Field("QuantityType")) <> CStr(obj.Field("QuantityType")) Then
-                        sRes = sRes & " - " & CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_DiffType", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
+                        sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_DiffType", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
                         GoTo AdvReets
                     End If
                 End If
                 'Remove foreign key
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("DELETE FROM GRArtCompletion WHERE IDGRArticle = " & ObjID, SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("DELETE FROM GRArtCompletion WHERE IDGRArticle = " & ObjID, SQLExecuteEnum.enumNormalSQLExecution)
             End If
             ' Applies to category tables ending in "Cat", except CRCapitalAssetsCat. Links live in
             ' a table named by appending "Rel", e.g. XCat links move in XCatRel.IDXCat.
@@ -63,10 +63,10 @@ Partial Public Module SAFServFunctions
                 'The same category is required
                 If Not oAuxObj.EOF Then
                     If CStr(oAuxObj.Field("Category")) <> CStr(obj.Field("Category")) Then
-                        sRes = sRes & " - " & CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_DiffCategory", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
+                        sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_DiffCategory", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
                         GoTo AdvReets
                     Else
-                        CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("UPDATE " & sSessionName & "Rel SET ID" & sSessionName & "=" & CStr(oAuxObj.Field("ID")) & " WHERE ID" & sSessionName & "=" & CStr(obj.Field("ID")), SQLExecuteEnum.enumUpdateSQLExecution)
+                        obj.SAFConnect.ExecuteSQL("UPDATE " & sSessionName & "Rel SET ID" & sSessionName & "=" & CStr(oAuxObj.Field("ID")) & " WHERE ID" & sSessionName & "=" & CStr(obj.Field("ID")), SQLExecuteEnum.enumUpdateSQLExecution)
                     End If
                 End If
             End If
@@ -84,26 +84,26 @@ Partial Public Module SAFServFunctions
                 ' Random suffix from 1 to 10000 gives each merge its own work table.
                 sTmpTable = "TmpDBalanceStore" & CStr(Int((10000 * Rnd()) + 1))
                 ' Totals the source rows per DocDate and sLink before any of them are changed.
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("SELECT DocDate, " & sLink & ", Sum(DebitQFlow) AS DQ, Sum(CreditQFlow) AS CQ, Sum(DebitFlowBase) AS DFB, Sum(CreditFlowBase) AS CFB, Sum(DebitFlowRef) AS DFR, Sum(CreditFlowRef) AS CFR INTO " & sTmpTable & " FROM DBalanceStore WHERE " & sNextField & " = " & CStr(ObjID) & " GROUP BY DocDate, " & sLink, SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("SELECT DocDate, " & sLink & ", Sum(DebitQFlow) AS DQ, Sum(CreditQFlow) AS CQ, Sum(DebitFlowBase) AS DFB, Sum(CreditFlowBase) AS CFB, Sum(DebitFlowRef) AS DFR, Sum(CreditFlowRef) AS CFR INTO " & sTmpTable & " FROM DBalanceStore WHERE " & sNextField & " = " & CStr(ObjID) & " GROUP BY DocDate, " & sLink, SQLExecuteEnum.enumNormalSQLExecution)
                 ' Adds those totals onto target rows that already exist for the same DocDate and
                 ' sLink. This must run before the re-keying below; otherwise the moved rows would
                 ' also receive the sums and be counted twice.
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("UPDATE A SET DebitQFlow = A.DebitQFlow + B.DQ, CreditQFlow = A.CreditQFlow + B.CQ, DebitFlowBase = A.DebitFlowBase + B.DFB, CreditFlowBase = A.CreditFlowBase + B.CFB, DebitFlowRef = A.DebitFlowRef + B.DFR, CreditFlowRef = A.CreditFlowRef + B.CFR FROM DBalanceStore A INNER JOIN " & sTmpTable & " B ON A." & sLink & " = B." & sLink & " WHERE A.DocDate = B.DocDate AND A." & sNextField & " = " & CStr(lTargetID), SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("UPDATE A SET DebitQFlow = A.DebitQFlow + B.DQ, CreditQFlow = A.CreditQFlow + B.CQ, DebitFlowBase = A.DebitFlowBase + B.DFB, CreditFlowBase = A.CreditFlowBase + B.CFB, DebitFlowRef = A.DebitFlowRef + B.DFR, CreditFlowRef = A.CreditFlowRef + B.CFR FROM DBalanceStore A INNER JOIN " & sTmpTable & " B ON A." & sLink & " = B." & sLink & " WHERE A.DocDate = B.DocDate AND A." & sNextField & " = " & CStr(lTargetID), SQLExecuteEnum.enumNormalSQLExecution)
                 ' Source rows with no target counterpart are moved to the target by changing their
                 ' key.
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("UPDATE A SET " & sNextField & " = " & CStr(lTargetID) & " FROM DBalanceStore A  WHERE A." & sNextField & " = " & CStr(ObjID) & " AND Not Exists (SELECT * FROM DBalanceStore X WHERE A.DocDate = X.DocDate AND X." & sLink & " = A." & sLink & " AND X." & sNextField & " = " & CStr(lTargetID) & ")", SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("UPDATE A SET " & sNextField & " = " & CStr(lTargetID) & " FROM DBalanceStore A  WHERE A." & sNextField & " = " & CStr(ObjID) & " AND Not Exists (SELECT * FROM DBalanceStore X WHERE A.DocDate = X.DocDate AND X." & sLink & " = A." & sLink & " AND X." & sNextField & " = " & CStr(lTargetID) & ")", SQLExecuteEnum.enumNormalSQLExecution)
                 ' Only the source rows already added in above remain at this point, because the
                 ' moved rows no longer carry ObjID.
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("DELETE FROM DBalanceStore WHERE " & sNextField & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
-                If Trim(sTmpTable) <> "" Then CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("IF OBJECT_ID (N'" & sTmpTable & "', N'U') IS NOT NULL DROP TABLE " & sTmpTable, SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("DELETE FROM DBalanceStore WHERE " & sNextField & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
+                If Trim(sTmpTable) <> "" Then obj.SAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & sTmpTable & "', N'U') IS NOT NULL DROP TABLE " & sTmpTable, SQLExecuteEnum.enumNormalSQLExecution)
                 ' Outside IndexedView mode the cached current balances are stored rows. The
                 ' source's rows are dropped here and the target's are rebuilt through
                 ' Update_DCurBalance further down.
-                If CStr(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Execute("BalanceMode", Nothing)) <> "IndexedView" Then
-                    CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("DELETE FROM DCurBalanceStore WHERE " & sNextField & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
+                If CStr(obj.SAFConnect.Execute("BalanceMode", Nothing)) <> "IndexedView" Then
+                    obj.SAFConnect.ExecuteSQL("DELETE FROM DCurBalanceStore WHERE " & sNextField & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
                 End If
             ElseIf sSessionName = "DRPosition" Then
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("delete from DCurPosBalance where IDDRPosition=" & CStr(ObjID), SQLExecuteEnum.enumQuerySQL)
+                obj.SAFConnect.ExecuteSQL("delete from DCurPosBalance where IDDRPosition=" & CStr(ObjID), SQLExecuteEnum.enumQuerySQL)
             ElseIf sSessionName = "GRBankAccount" Or sSessionName = "VRCashDesk" Then
                 If sSessionName = "GRBankAccount" Then
                     sTmpTable = "VBalanceBank"
@@ -112,9 +112,9 @@ Partial Public Module SAFServFunctions
                 End If
                 ' Bank and cash balances follow the same add, move, delete order, keyed by DocDate
                 ' and IDGRCurrency. A self-join is used instead of a work table.
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("UPDATE A SET DebitFlow = A.DebitFlow + B.DebitFlow, DebitFlowBase = A.DebitFlowBase + B.DebitFlowBase, DebitFlowRef = A.DebitFlowRef + B.DebitFlowRef, CreditFlow = A.CreditFlow + B.CreditFlow, CreditFlowBase = A.CreditFlowBase + B.CreditFlowBase, CreditFlowRef = A.CreditFlowRef + B.CreditFlowRef FROM " & sTmpTable & " A INNER JOIN " & sTmpTable & " B ON A.IDGRCurrency = B.IDGRCurrency WHERE A.DocDate = B.DocDate AND A.ID" & sSessionName & " = " & CStr(lTargetID) & " AND B.ID" & sSessionName & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("INSERT INTO " & sTmpTable & " (DocDate, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef, IDGRCurrency, ID" & sSessionName & ") SELECT A.DocDate, A.DebitFlow, A.DebitFlowBase, A.DebitFlowRef, A.CreditFlow, A.CreditFlowBase, A.CreditFlowRef, A.IDGRCurrency, " & CStr(lTargetID) & " FROM " & sTmpTable & " A WHERE A.ID" & sSessionName & " = " & CStr(ObjID) & " AND Not Exists (SELECT * FROM " & sTmpTable & " X WHERE X.DocDate = A.DocDate AND X.IDGRCurrency = A.IDGRCurrency AND X.ID" & sSessionName & " = " & CStr(lTargetID) & ")", SQLExecuteEnum.enumUpdateSQLExecution)
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("DELETE FROM " & sTmpTable & " WHERE ID" & sSessionName & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("UPDATE A SET DebitFlow = A.DebitFlow + B.DebitFlow, DebitFlowBase = A.DebitFlowBase + B.DebitFlowBase, DebitFlowRef = A.DebitFlowRef + B.DebitFlowRef, CreditFlow = A.CreditFlow + B.CreditFlow, CreditFlowBase = A.CreditFlowBase + B.CreditFlowBase, CreditFlowRef = A.CreditFlowRef + B.CreditFlowRef FROM " & sTmpTable & " A INNER JOIN " & sTmpTable & " B ON A.IDGRCurrency = B.IDGRCurrency WHERE A.DocDate = B.DocDate AND A.ID" & sSessionName & " = " & CStr(lTargetID) & " AND B.ID" & sSessionName & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("INSERT INTO " & sTmpTable & " (DocDate, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef, IDGRCurrency, ID" & sSessionName & ") SELECT A.DocDate, A.DebitFlow, A.DebitFlowBase, A.DebitFlowRef, A.CreditFlow, A.CreditFlowBase, A.CreditFlowRef, A.IDGRCurrency, " & CStr(lTargetID) & " FROM " & sTmpTable & " A WHERE A.ID" & sSessionName & " = " & CStr(ObjID) & " AND Not Exists (SELECT * FROM " & sTmpTable & " X WHERE X.DocDate = A.DocDate AND X.IDGRCurrency = A.IDGRCurrency AND X.ID" & sSessionName & " = " & CStr(lTargetID) & ")", SQLExecuteEnum.enumUpdateSQLExecution)
+                obj.SAFConnect.ExecuteSQL("DELETE FROM " & sTmpTable & " WHERE ID" & sSessionName & " = " & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
             End If
             ' Read before oAuxObj is released; used in the log text.
             sNewCode = CStr(oAuxObj.Field("code"))
@@ -126,7 +126,7 @@ Partial Public Module SAFServFunctions
             sRes = CStr(obj.Attributes(ISAFObjectAttributeEnum.enumErrDescription))
             If sRes <> "" Then GoTo AdvReets
             ' Later failures report the generic text again.
-            sRes = CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
+            sRes = obj.SAFConnect.Parent.Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
 
             ' User options that point at the old ID are redirected to the target.
             If ReplaceOptionLinks(obj.SAFConnect, sSessionName, ObjID, lTargetID) = False Then GoTo AdvReets
@@ -134,19 +134,19 @@ Partial Public Module SAFServFunctions
             ' Read before the optional delete so the log can still name the old record.
             sOldCode = CStr(obj.Field("code"))
             If CBool(ParamsValue(Params, "Delete")) = True Then
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).ExecuteSQL("DELETE FROM " & sSessionName & " WHERE ID=" & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
+                obj.SAFConnect.ExecuteSQL("DELETE FROM " & sSessionName & " WHERE ID=" & CStr(ObjID), SQLExecuteEnum.enumNormalSQLExecution)
             End If
             ' Logs only when audit flag 16 is set for REGISTER on this table.
-            If CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).GetAudit(0, "REGISTER", sSessionName, 0, 16) = 16 Then
-                CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).WriteLog(SAFTypeLib.LogActionEnum.enumAggr, sSessionName, ObjID, sSessionName & " Aggregated/Deleted (into: " & sNewCode & ")", sOldCode, 0)
+            If obj.SAFConnect.GetAudit(0, "REGISTER", sSessionName, 0, 16) = 16 Then
+                obj.SAFConnect.WriteLog(SAFTypeLib.LogActionEnum.enumAggr, sSessionName, ObjID, sSessionName & " Aggregated/Deleted (into: " & sNewCode & ")", sOldCode, 0)
             End If
             If sSessionName = "GRArticle" Or sSessionName = "DRStore" Then
-                oParams = CType(CType(obj.SAFConnect, ISAFConnect).Parent, SAFTypeLib.ISAFServer).newISAFParams
+                oParams = obj.SAFConnect.Parent.newISAFParams
                 ParamsValue(oParams, "FieldName") = sNextField
                 ParamsValue(oParams, "FieldValue") = lTargetID
-                CType(obj.SAFConnect, ISAFConnect).Execute("Update_DCurBalance", oParams)
+                obj.SAFConnect.Execute("Update_DCurBalance", oParams)
                 oParams = Nothing
-                oParams = CType(CType(obj.SAFConnect, ISAFConnect).Parent, SAFTypeLib.ISAFServer).newISAFParams
+                oParams = obj.SAFConnect.Parent.newISAFParams
                 ' An article merge recounts costs for the target article only. A store merge
                 ' passes an empty filter, which covers every article.
                 If sSessionName = "GRArticle" Then
@@ -154,7 +154,7 @@ Partial Public Module SAFServFunctions
                 Else
                     ParamsValue(oParams, "Filter") = ""
                 End If
-                oAuxObj2 = CType(CType(obj.SAFConnect, SAFTypeLib.ISAFConnect).Parent, SAFTypeLib.ISAFServer).NewObject("GRArticle")
+                oAuxObj2 = obj.SAFConnect.Parent.NewObject("GRArticle")
                 oAuxObj2.Execute("CountCost", oParams, 0)
                 oParams = Nothing
                 oAuxObj2 = Nothing

@@ -166,7 +166,7 @@ NoError:
 			Return False
 		End If
 		
-		Return CBool(ParamsValue(CType(SAFConn.Parent, ISAFServer).TableInfos, lSAFT, "isDocument"))
+		Return CBool(ParamsValue(SAFConn.Parent.TableInfos, lSAFT, "isDocument"))
 	End Function
 	
 	Public Function isReport(ByVal SAFConn As ISAFConnect, Optional ByVal ISAFOB As ISAFObject = Nothing, Optional ByVal SAFType As String = "") As Boolean
@@ -183,7 +183,7 @@ NoError:
 			Return False
 		End If
 		
-		Return CBool(ParamsValue(CType(SAFConn.Parent, ISAFServer).TableInfos, lSAFT, "isReport"))
+		Return CBool(ParamsValue(SAFConn.Parent.TableInfos, lSAFT, "isReport"))
 	End Function
 	
 	Public Function isRegister(ByVal SAFConn As ISAFConnect, Optional ByVal ISAFOB As ISAFObject = Nothing, Optional ByVal SAFType As String = "") As Boolean
@@ -197,6 +197,6 @@ NoError:
 		If lSAFT = "" Then
 			Return False
 		End If
-		Return CBool(ParamsValue(CType(SAFConn.Parent, ISAFServer).TableInfos, lSAFT, "isRegister"))
+		Return CBool(ParamsValue(SAFConn.Parent.TableInfos, lSAFT, "isRegister"))
 	End Function
 End Module

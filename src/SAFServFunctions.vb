@@ -171,10 +171,10 @@ Partial Public Module SAFServFunctions
 20:     If CStr(ParamsValue(pParams, "RptCurMode")) = "REF" Then
 
 30:         If Left(TableName, 2) = "L_" Then
-40:             Obj = CType(SAFConn.Parent, SAFTypeLib.ISAFServer).InitObject(TableName, "", "0=1", "",
+40:             Obj = SAFConn.Parent.InitObject(TableName, "", "0=1", "",
                                                                               SAFTypeLib.SAFRecordSetType.SAFOBJECT_NORMAL)
 50:         Else
-60:             Obj = CType(SAFConn.Parent, SAFTypeLib.ISAFServer).NewObject(TableName)
+60:             Obj = SAFConn.Parent.NewObject(TableName)
 70:         End If
 
 80:         With Obj
@@ -252,7 +252,7 @@ L_Exit:
 
 10:     On Error GoTo L_Exit
 
-20:     Obj = CType(SAFConn.Parent, SAFTypeLib.ISAFServer).NewObject(TableName)
+20:     Obj = SAFConn.Parent.NewObject(TableName)
 
 30:     RefCur = SAFConn.GetOption(0, "GRCurrency", "RefCurrency", 0, False)
 40:     If RefCur <> 0 Then
@@ -396,7 +396,7 @@ L_Exit:
 490:                    Continue For
 500:                End If
 
-530:                ObjTmp = CType(SAFConn.Parent, SAFTypeLib.ISAFServer).InitObject( _
+530:                ObjTmp = SAFConn.Parent.InitObject( _
                         "SELECT A.Code, " & If(dTmp = "EREmployee", "A.SurName AS Name", "A.Name") & ", A.DXCode, '" & RegName & _
                         "' AS RegName FROM " & dTmp & " A WHERE A.ID IN(" & s & ")", "", "", "", _
                         SAFTypeLib.SAFRecordSetType.SAFOBJECT_LIST)
