@@ -257,8 +257,6 @@ Err:
     End Function
 #End Region
     Public Function SQLDelete(ByRef mSAFConnect As ISAFConnect, ByVal SQLString As String, Optional ByVal Options As SQLExecuteEnum = SQLExecuteEnum.seOnlyExecute) As Boolean
-        Dim pBlock As String = ""
-
         On Error GoTo Err
         ' Blank or whitespace-only SQL returns False without touching the database.
         If Trim(SQLString) = "" Then Exit Function
@@ -274,9 +272,6 @@ Err:
     End Function
 
     Public Function SQLUpdate(ByRef mSAFConnect As ISAFConnect, ByVal SQLString As String, Optional ByVal Options As SQLExecuteEnum = SQLExecuteEnum.seOnlyExecute, Optional ByVal IDField As String = "ID", Optional ByVal UpdateCount As Integer = 50000) As Boolean
-        Dim pBlock As String = ""
-        Dim pFrom As String = ""
-
         On Error GoTo Err
         If Trim(SQLString) = "" Then Exit Function
 

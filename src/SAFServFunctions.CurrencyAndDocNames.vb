@@ -387,7 +387,6 @@ Err_:
     End Function
 
     Function ComputePenalty(ByVal Amount As Double, ByVal pDate As Date, Optional ByVal PromptDate As Date = Nothing, Optional ByVal PenaltyPercent As Double = 0, Optional ByVal IDGDPrompDate As Integer = 0, Optional ByRef mSAFConnect As ISAFConnect = Nothing) As Double
-        Dim penSaf As ISAFObject
         On Error GoTo Err_
         ' A zero amount or the OADate zero date returns 0 without querying.
         If Amount = 0 Or pDate.ToOADate() = 0 Then GoTo Err_
@@ -407,11 +406,8 @@ Err_:
                 ComputePenalty = 0
             End If
         End If
-' Normal flow also falls into this label, so the cleanup runs on every path and the value already
-' set is returned.
+' Normal flow also falls into this label, and the value already set is returned.
 Err_:
-        On Error Resume Next
-        penSaf = Nothing
     End Function
 
     ''' <summary>

@@ -201,7 +201,6 @@ ReplacementError:
         Dim i As Integer
         Dim lValue As Integer
         Dim lModul As Integer
-        Dim sTargetFigure As String
 
         lValue = 0
         lString = Len(SourceString)
@@ -225,8 +224,7 @@ ReplacementError:
         ' becomes "1232".
         lModul = 10 - (lValue Mod 10)
 
-        sTargetFigure = Mid(SourceString, 1, lString - 1) & Right(lModul, 1)
-        SetTargetFigure = sTargetFigure
+        SetTargetFigure = Mid(SourceString, 1, lString - 1) & Right(lModul, 1)
     End Function
 
     Public Function Round(ByVal tInVal As Object, Optional ByVal tPos As Integer = 0) As Object

@@ -340,7 +340,6 @@ ErrH:
   'PURPOSE: Pārbauda IDF laukiem, vai norādes uz ērtībām atbilst faktiskajai ērtībai
   Public Sub CheckIDFields(ByRef SAFObj As SAFTypeLib.ISAFObject)
     Dim FieldName As String = ""
-    Dim FName As Object
     Dim strIDs As String = ""
     Dim objSAFX As SAFTypeLib.ISAFObject
     Dim objField As SAFTypeLib.ISAFField
@@ -360,11 +359,10 @@ ErrH:
     'parbauda visus objekta laukus, kam ir norāde uz ieraksta ērtību
     For Each objField In objFields
       FieldName = UCase(objField.Name)
-      FName = objField.FType
 
       ' The ID field itself and fields of FType 1000 are never checked. A field that starts with
       ' "ID" takes the single-link branch even if it also ends in "IDs".
-      If CInt(FName) <> 1000 And FieldName <> "ID" Then
+      If objField.FType <> 1000 And FieldName <> "ID" Then
 
         'pārbauda tās struktūras laukus, kam ir norāde uz ieraksta ērtību
         If Left(FieldName, 2) = "ID" Then

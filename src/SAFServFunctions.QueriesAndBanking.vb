@@ -6,8 +6,6 @@ Imports Mellaria.SAF.VB6Helper.VB6Helper
 
 Partial Public Module SAFServFunctions
 
-    Private a As Boolean
-
 #Region "Query Functions"
 
     Public Function QueryCodeToID(pField As String, _
@@ -17,8 +15,6 @@ Partial Public Module SAFServFunctions
 
 
         Dim ResultValue As String
-        Dim L As Integer
-        Dim strSQL As String
         Dim I As Integer
         Dim TableOB As ISAFObject
         Dim R As ISAFParams
@@ -28,12 +24,10 @@ Partial Public Module SAFServFunctions
         Dim CodeField As String
 
         Dim strIDs As String
-        Dim strCodes As String
 
 
         On Error GoTo NoSuccess
         strIDs = ""
-        strCodes = ""
         CodeField = ""
 
         ' Only these conditions are translated. Other conditions return the argument unchanged.
@@ -112,8 +106,6 @@ NoSuccess:
                         pQueryLinkTable As String) As String
 
         Dim ResultValue As String
-        Dim L As Integer
-        Dim strSQL As String
         Dim I As Integer
         Dim TableOB As ISAFObject
         Dim R As ISAFParams
@@ -209,7 +201,6 @@ NoSuccess:
         Dim T As Object
         Dim TSortNo As Integer
         Dim TAtt As Object
-        Dim TAtt2 As Object
         Dim TSortNo2 As Integer
 
         OB = Params.ParamsValue("OB")
@@ -280,15 +271,12 @@ NoSuccess:
     Public Function BaseCurrencyCode(ByRef SAFConnect As ISAFConnect, DocDate As DateTime) As String
 
         Dim WhichCurrency As String = ""
-        Dim ChangedCurrency As String = ""
         Dim rs As ISAFObject
         Dim SwitchDate As DateTime
-        Dim Option2 As String
         Dim Option3 As Boolean
         Dim RefCurrency As Integer
 
         BaseCurrencyCode = ""
-        ChangedCurrency = ""
         SwitchDate = #1/1/1900#
         RefCurrency = 0
 
@@ -376,7 +364,7 @@ NoSuccess:
     End Function
 
     Public Function UTF8_Encode(ByVal inp As String) As String
-        Dim ol, c, c1, c2, c3 As String
+        Dim ol, c1, c2, c3 As String
         Dim ac, ic As Integer
         Dim outp As String = ""
         ol = ""
@@ -405,7 +393,7 @@ NoSuccess:
     End Function
 
     Public Function UTF8_Decode(ByVal inp As String) As String
-        Dim ocv, c As String
+        Dim c As String
         Dim ac As Integer
         Dim ibs, outc, inc As Integer
         Dim outp As String = ""
