@@ -6,7 +6,7 @@ Partial Public Module SAFServFunctions
 
 
     '<AF:Method>
-    Function CountCABalance(SAFConnect As ISAFConnect, IDCRCapitalAssets As Integer, Optional IDCADocRow As Integer = 0, Optional DocDate As Date = #12/30/1899#, Optional ByRef BasicCost As Decimal = 0, Optional ByRef BasicCostRef As Decimal = 0, Optional ByRef DepreciatedCost As Decimal = 0, Optional ByRef DepreciatedCostRef As Decimal = 0, Optional ByRef DepreciationRate As Double = 0&, Optional ByRef DepreciationAmount As Decimal = 0, Optional ByRef DepreciationAmountRef As Decimal = 0, Optional ByRef Quantity As Double = 0&, Optional ByRef IDCALastRegRow As Integer = 0) As Boolean
+    Function CountCABalance(SAFConnect As ISAFConnect, IDCRCapitalAssets As Integer, Optional IDCADocRow As Integer = 0, Optional DocDate As Date = Date0, Optional ByRef BasicCost As Decimal = 0, Optional ByRef BasicCostRef As Decimal = 0, Optional ByRef DepreciatedCost As Decimal = 0, Optional ByRef DepreciatedCostRef As Decimal = 0, Optional ByRef DepreciationRate As Double = 0&, Optional ByRef DepreciationAmount As Decimal = 0, Optional ByRef DepreciationAmountRef As Decimal = 0, Optional ByRef Quantity As Double = 0&, Optional ByRef IDCALastRegRow As Integer = 0) As Boolean
 
 
         Dim CBasicCost As Decimal
@@ -65,7 +65,7 @@ Partial Public Module SAFServFunctions
 
         ' The default for DocDate equals OA day 0 and means no date was given. The date is then
         ' taken from the document row when one is passed.
-        If DocDate = Date.FromOADate(0) Then
+        If DocDate = Date0 Then
             If IDCADocRow <> 0 Then
                 SQLCode = "select docdate from cadocrow" & SQLHelp & " where id=" & IDCADocRow
                 CCADocRowH = SAFConnect.Parent.InitObject(SQLCode)
@@ -74,7 +74,7 @@ Partial Public Module SAFServFunctions
             End If
         End If
 
-        If DocDate = Date.FromOADate(0) Then
+        If DocDate = Date0 Then
             Exit Function
         End If
 

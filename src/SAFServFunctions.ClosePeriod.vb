@@ -78,7 +78,7 @@ Partial Public Module SAFServFunctions
             pObj = pSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM BBooking WHERE IsCertified=0 AND DealDate<" & SQLDate(ParamsValue(Params, "CloseDate"), False, False))
             If CInt(pObj.Field("C")) > 0 Then
                 If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyBookings, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then
-                    pSAFConnect.ExecuteSQL("UPDATE BBooking SET IsCertified=1 WHERE IsCertified=0 AND DealDate<" & SQLDate(ParamsValue(Params, "CloseDate"), False, False), CType(4, SQLExecuteEnum))
+                    pSAFConnect.ExecuteSQL("UPDATE BBooking SET IsCertified=1 WHERE IsCertified=0 AND DealDate<" & SQLDate(ParamsValue(Params, "CloseDate"), False, False), SQLExecuteEnum.SQLEXEC_NOTRANS)
                     CallBack.Notify(77, enuSAFNotifies.sntRepaint)
                 Else
                     Exit Function

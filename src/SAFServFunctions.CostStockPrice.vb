@@ -381,7 +381,7 @@ Chyba:
 
         ' 12/30/1899 is the zero date. For that date, or for list ID 0, the list is returned
         ' unchecked.
-        If pDate > #12/30/1899# And pIDGRPriceList Then
+        If pDate > Date0 And pIDGRPriceList Then
             Do
                 tRS = Nothing
 
@@ -392,7 +392,7 @@ Chyba:
                         tBeginDate = .Field("BeginDate")
                         tEndDate = .Field("EndDate")
                         ' An EndDate of 12/30/1899 means the list has no end.
-                        If pDate >= tBeginDate And Not (pDate > tEndDate And tEndDate <> #12/30/1899#) Then
+                        If pDate >= tBeginDate And Not (pDate > tEndDate And tEndDate <> Date0) Then
                             CheckPriceListDate = pIDGRPriceList
                             Exit Do
                         ElseIf .Field("IDFirst") <> 0 Then

@@ -32,11 +32,11 @@ Partial Public Module SAFServFunctions
 
     Private Sub Map_Str(ByVal sID As safStrings, ByVal s_Eng As String, ByVal s_Est As String, Optional ByVal s_Rus As String = "")
         'Map to Eng, Est and Rus versions
-        strArray(sID, 3) = s_Eng
+        strArray(sID, SAFTypeLib.SAFLanguageEnum.SL_ENG) = s_Eng
         ' Estonian and Russian fall back to English when empty. No Russian text is given, so
         ' Russian always shows English.
         strArray(sID, 4) = If(Len(s_Est) > 0, s_Est, s_Eng)
-        strArray(sID, 5) = If(Len(s_Rus) > 0, s_Rus, s_Eng)
+        strArray(sID, SAFTypeLib.SAFLanguageEnum.SL_RUS) = If(Len(s_Rus) > 0, s_Rus, s_Eng)
     End Sub
 
     Private Sub LoadSAFStrings()
