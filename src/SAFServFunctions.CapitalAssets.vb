@@ -49,7 +49,7 @@ Partial Public Module SAFServFunctions
 
         ' On any error the function returns False and the ByRef outputs keep their incoming
         ' values, because they are assigned only at the end.
-        On Error GoTo L0
+        On Error GoTo L_Exit
 
         ' Returns False without touching the outputs.
         If SAFConnect Is Nothing Then
@@ -278,7 +278,7 @@ Partial Public Module SAFServFunctions
                             CBasicCostRef = CBasicCostRef - CDec(.Field("BasicCostRef"))
                             CDepreciatedCost = CDepreciatedCost - CDec(.Field("DepreciatedCost"))
                             CDepreciatedCostRef = CDepreciatedCostRef - CDec(.Field("DepreciatedCostRef"))
-                            Cquantity = Cquantity - CDec(.Field("Quantity"))
+                            CQuantity = CQuantity - CDec(.Field("Quantity"))
                             CBaseQuantity = CBaseQuantity - CDec(.Field("BaseQuantity"))
 
                             If CStr(.Field("DepreciationBegin")) = "C" Then
@@ -396,7 +396,7 @@ Partial Public Module SAFServFunctions
         IDCALastRegRow = CIDCALastRegRow
         Return True
 
-L0:
+L_Exit:
 
 
     End Function

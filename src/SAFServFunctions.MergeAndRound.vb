@@ -24,22 +24,22 @@ Partial Public Module SAFServFunctions
         Dim sNextField As String = ""
         Dim sLink As String = ""
         'Assume function fails
-        On Error GoTo AdvReets
-        ' Preset to the generic failure text so that every jump to AdvReets reports an error. It
+        On Error GoTo L_Exit
+        ' Preset to the generic failure text so that every jump to L_Exit reports an error. It
         ' is cleared only on the success path.
         sRes = obj.SAFConnect.Parent.Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
         lTargetID = CInt(ParamsValue(Params, "TargetID"))
-        If obj Is Nothing Or ObjID = 0 Or lTargetID = 0 Then GoTo AdvReets
+        If obj Is Nothing Or ObjID = 0 Or lTargetID = 0 Then GoTo L_Exit
         ' Merging a record into itself is a no-op that still counts as success.
         If ObjID <> lTargetID Then
             If obj.Find("ID = " & ObjID, SAFFindDirectionEnum.enumFindFirst) = False Then
                 sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_TargetNotFound", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
-                GoTo AdvReets
+                GoTo L_Exit
             End If
             sSessionName = CStr(obj.Attributes(ISAFObjectAttributeEnum.enumObjectName))
             oAuxObj = obj.SAFConnect.Parent.InitObject(sSessionName, "", "ID = " & lTargetID, "", SAFRecordSetType.enumDynamicRecordSet)
             ' A missing target stops the merge before anything is changed.
-            If oAuxObj Is Nothing OrElse oAuxObj.EOF Then GoTo AdvReets
+            If oAuxObj Is Nothing OrElse oAuxObj.EOF Then GoTo L_Exit
             ' Option Compare Text makes this comparison case-insensitive, so it also matches
             ' "GRArticle".
             If sSessionName = "GRARTICLE" Then
@@ -47,11 +47,11 @@ Partial Public Module SAFServFunctions
                     'The same owner and the same type are required
                     If CInt(oAuxObj.Field("IDGRUnit")) <> CInt(obj.Field("IDGRUnit")) Then
                         sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_DiffUnits", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
-                        GoTo AdvReets
+                        GoTo L_Exit
                     End If
                     If CStr(oAuxObj.Field("QuantityType")) <> CStr(obj.Field("QuantityType")) Then
                         sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_DiffType", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
-                        GoTo AdvReets
+                        GoTo L_Exit
                     End If
                 End If
                 'Remove foreign key
@@ -64,7 +64,7 @@ Partial Public Module SAFServFunctions
                 If Not oAuxObj.EOF Then
                     If CStr(oAuxObj.Field("Category")) <> CStr(obj.Field("Category")) Then
                         sRes = sRes & " - " & obj.SAFConnect.Parent.Translate("Err_DiffCategory", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
-                        GoTo AdvReets
+                        GoTo L_Exit
                     Else
                         obj.SAFConnect.ExecuteSQL("UPDATE " & sSessionName & "Rel SET ID" & sSessionName & "=" & CStr(oAuxObj.Field("ID")) & " WHERE ID" & sSessionName & "=" & CStr(obj.Field("ID")), SQLExecuteEnum.enumUpdateSQLExecution)
                     End If
@@ -124,12 +124,12 @@ Partial Public Module SAFServFunctions
             obj.Attributes(ISAFObjectAttributeEnum.enumID) = lTargetID
             'Errors were not raised
             sRes = CStr(obj.Attributes(ISAFObjectAttributeEnum.enumErrDescription))
-            If sRes <> "" Then GoTo AdvReets
+            If sRes <> "" Then GoTo L_Exit
             ' Later failures report the generic text again.
             sRes = obj.SAFConnect.Parent.Translate("Err_AggrRec", SAFLanguageEnum.enumLangEng, SAFLanguageEnum.enumLangDefault)
 
             ' User options that point at the old ID are redirected to the target.
-            If ReplaceOptionLinks(obj.SAFConnect, sSessionName, ObjID, lTargetID) = False Then GoTo AdvReets
+            If ReplaceOptionLinks(obj.SAFConnect, sSessionName, ObjID, lTargetID) = False Then GoTo L_Exit
 
             ' Read before the optional delete so the log can still name the old record.
             sOldCode = CStr(obj.Field("code"))
@@ -163,7 +163,7 @@ Partial Public Module SAFServFunctions
 
         sRes = ""
         AggrRec = True
-AdvReets:
+L_Exit:
         ' Cleanup must not raise, so errors are ignored from here on.
         On Error Resume Next
         If sRes <> "" Then

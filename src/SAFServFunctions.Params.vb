@@ -34,32 +34,32 @@ Partial Public Module SAFServFunctions
 				lChar = Mid(lBIC, i, 1)
 				
 				'Primeros 6 caracteres deben ser letras.
-				If AscW(lChar) < 65 OrElse AscW(lChar) > 90 Then GoTo NoError
+				If AscW(lChar) < 65 OrElse AscW(lChar) > 90 Then GoTo InvalidBIC
 			Next i
 			
 			'Posición 7 puede ser pais o código de institución
 			lChar = Mid(lBIC, 7, 1)
 			' Position 7 accepts A-Z or the digits 2-9 only; 0 and 1 are rejected.
-			If (AscW(lChar) < 65 OrElse AscW(lChar) > 90) AndAlso (AscW(lChar) < 50 OrElse AscW(lChar) > 57) Then GoTo NoError
+			If (AscW(lChar) < 65 OrElse AscW(lChar) > 90) AndAlso (AscW(lChar) < 50 OrElse AscW(lChar) > 57) Then GoTo InvalidBIC
 			
 			'Posición 8 de una letra distinta a O o que va asociada a conexión. Si numérica BIC es distinto al interno
 			lChar = Mid(lBIC, 8, 1)
 			' Position 8 accepts any digit, or any letter except O.
-			If (AscW(lChar) < 65 OrElse AscW(lChar) > 90 OrElse lChar = "O") AndAlso (AscW(lChar) < 48 OrElse AscW(lChar) > 57) Then GoTo NoError
+			If (AscW(lChar) < 65 OrElse AscW(lChar) > 90 OrElse lChar = "O") AndAlso (AscW(lChar) < 48 OrElse AscW(lChar) > 57) Then GoTo InvalidBIC
 			
 			If Len(lBIC) = 11 Then
 				For i = 9 To 11
 					lChar = Mid(lBIC, i, 1)
 					
 					'Los 3 últimos caracteres deben ser alfanumericos.
-					If (AscW(lChar) < 65 OrElse AscW(lChar) > 90) AndAlso (AscW(lChar) < 48 OrElse AscW(lChar) > 57) Then GoTo NoError
+					If (AscW(lChar) < 65 OrElse AscW(lChar) > 90) AndAlso (AscW(lChar) < 48 OrElse AscW(lChar) > 57) Then GoTo InvalidBIC
 				Next i
 			End If
 			
 			CheckBIC = True
 			BIC = lBIC
 		End If
-NoError: 
+InvalidBIC: 
 	End Function
 	
 	Public Property ParamsValue(ByVal param As ISAFParams, ParamArray ByVal keys() As String) As Object
