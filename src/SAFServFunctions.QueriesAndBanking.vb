@@ -198,9 +198,9 @@ NoSuccess:
     Public Function MoveRecord(ByRef Params As ISAFParams) As Boolean
 
         Dim OB As ISAFObject
-        Dim T As Object
+        Dim TBookmark As Object
         Dim TSortNo As Integer
-        Dim TAtt As Object
+        Dim TBookmark2 As Object
         Dim TSortNo2 As Integer
 
         OB = Params.ParamsValue("OB")
@@ -210,56 +210,56 @@ NoSuccess:
         ' False.
         If Params.ParamsValue("Direction") = ISAFSearchEnum.saftypeNext Then
             If Not OB.EOF Then
-                T = OB.Bookmark
+                TBookmark = OB.Bookmark
                 TSortNo = OB.Field("SortNo")
                 OB.NextRec()
                 ' With no neighbour in that direction, the cursor returns to the starting record
                 ' and the result stays False.
                 If Not OB.EOF Then
-                    TAtt = OB.Bookmark
+                    TBookmark2 = OB.Bookmark
                     TSortNo2 = OB.Field("SortNo")
                     OB.Field("SortNo") = TSortNo
                     OB.Update()
                     ' The neighbour is written first, then the bookmark returns to the original
                     ' record for the second write.
-                    OB.Bookmark = T
+                    OB.Bookmark = TBookmark
                     OB.Field("SortNo") = TSortNo2
                     OB.Update()
                     If OB.Attributes(ISAFObjectAttributeEnum.saftypeAttRemoveSortOldBookmark) Then
                         ' When this attribute is set, the neighbour's bookmark is passed under the
                         ' negated key and Order is reassigned to re-sort. Otherwise the whole set
                         ' is requeried.
-                        OB.Attributes(-ISAFObjectAttributeEnum.saftypeAttRemoveSortOldBookmark) = TAtt
+                        OB.Attributes(-ISAFObjectAttributeEnum.saftypeAttRemoveSortOldBookmark) = TBookmark2
                         OB.Order = OB.Order
-                        OB.Bookmark = TAtt
+                        OB.Bookmark = TBookmark2
                     Else : OB.Requery()
                     End If
                     MoveRecord = True
-                Else : OB.Bookmark = T
+                Else : OB.Bookmark = TBookmark
                 End If
             End If
 
         ElseIf Params.ParamsValue("Direction") = ISAFSearchEnum.saftypePrev Then
             If Not OB.BOF Then
-                T = OB.Bookmark
+                TBookmark = OB.Bookmark
                 TSortNo = OB.Field("SortNo")
                 OB.PrevRec()
                 If Not OB.BOF Then
-                    TAtt = OB.Bookmark
+                    TBookmark2 = OB.Bookmark
                     TSortNo2 = OB.Field("SortNo")
                     OB.Field("SortNo") = TSortNo
                     OB.Update()
-                    OB.Bookmark = T
+                    OB.Bookmark = TBookmark
                     OB.Field("SortNo") = TSortNo2
                     OB.Update()
                     If OB.Attributes(ISAFObjectAttributeEnum.saftypeAttRemoveSortOldBookmark) Then
-                        OB.Attributes(-ISAFObjectAttributeEnum.saftypeAttRemoveSortOldBookmark) = TAtt
+                        OB.Attributes(-ISAFObjectAttributeEnum.saftypeAttRemoveSortOldBookmark) = TBookmark2
                         OB.Order = OB.Order
-                        OB.Bookmark = TAtt
+                        OB.Bookmark = TBookmark2
                     Else : OB.Requery()
                     End If
                     MoveRecord = True
-                Else : OB.Bookmark = T
+                Else : OB.Bookmark = TBookmark
                 End If
             End If
         End If
@@ -273,14 +273,14 @@ NoSuccess:
         Dim WhichCurrency As String = ""
         Dim rs As ISAFObject
         Dim SwitchDate As DateTime
-        Dim Option3 As Boolean
+        Dim CurrencyChanged As Boolean
         Dim RefCurrency As Integer
 
         BaseCurrencyCode = ""
         SwitchDate = #1/1/1900#
         RefCurrency = 0
 
-        Option3 = SAFConnect.GetOption(ISAFScopeEnum.saftypeScope_System, _
+        CurrencyChanged = SAFConnect.GetOption(ISAFScopeEnum.saftypeScope_System, _
                    "GRCurrency", "CurrencyChanged", ISAFScopeEnum.saftypeScope_System_Branch)
 
         SwitchDate = Date.FromOADate(CDbl(SAFConnect.GetUserOption(ISAFScopeEnum.saftypeScope_System, _
@@ -293,10 +293,11 @@ NoSuccess:
         ' If either date is not after the threshold, the base currency is used.
         If SwitchDate > #1/1/2000# And _
             DocDate > #1/1/2000# Then
-            ' And binds tighter than Or, so there are three separate cases. Option3 flips which
-            ' side of SwitchDate uses the base currency, and a RefCurrency of 0 always selects it.
-            If DocDate < SwitchDate And Not Option3 _
-                    Or DocDate >= SwitchDate And Option3 _
+            ' And binds tighter than Or, so there are three separate cases. CurrencyChanged flips
+            ' which side of SwitchDate uses the base currency, and a RefCurrency of 0 always selects
+            ' it.
+            If DocDate < SwitchDate And Not CurrencyChanged _
+                    Or DocDate >= SwitchDate And CurrencyChanged _
                     Or RefCurrency = 0 Then
                 WhichCurrency = "BaseCurrency"
             Else : WhichCurrency = "RefCurrency"
@@ -458,9 +459,8 @@ NoSuccess:
         Dim MatchedString As String
         Dim I As Integer
         Dim TmpString As String = ""
-        Dim NewIBAN As Integer
+        Dim CheckDigit As Integer
         Dim TmpString2 As String = ""
-        Dim CheckDigit As String = ""
         Dim RemainderStr As String = ""
         Dim sReturn As String = ""
 
@@ -519,12 +519,12 @@ NoSuccess:
         If IsNumeric(TmpString2) Then
             ' Mod binds tighter than minus, so this is 98 - (remainder Mod 97), which always falls
             ' between 1 and 98.
-            NewIBAN = 98 - CInt(TmpString2) Mod 97
+            CheckDigit = 98 - CInt(TmpString2) Mod 97
         Else : Return sReturn
         End If
         ' Country and tail come from the unstripped IBAN, so any spaces after position four are
         ' kept.
-        sReturn = UCase(Left(IBAN, 2)) & Vb6Format(NewIBAN, "00") & Mid(IBAN, 5)
+        sReturn = UCase(Left(IBAN, 2)) & Vb6Format(CheckDigit, "00") & Mid(IBAN, 5)
         Return sReturn
     End Function
 

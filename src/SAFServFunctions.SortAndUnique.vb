@@ -21,7 +21,7 @@ Public Sub ArraySort(ByRef pArray As Object)
     Dim lngFieldLowerBound As Integer
     Dim varTemp() As Object
     
-    Dim lngFirstArrayField As Integer
+    Dim lngFieldUpperBound As Integer
     
     Dim lngStackLast(0 To 64) As Integer
     
@@ -35,12 +35,12 @@ Public Sub ArraySort(ByRef pArray As Object)
     
         'Check       whether it is a 2-dimensional array or not
         If pArray.Rank = 2 Then
-            lngFirstArrayField = pArray.GetUpperBound(1)
+            lngFieldUpperBound = pArray.GetUpperBound(1)
             blnTwoDimension = True
             lngFieldLowerBound = pArray.GetLowerBound(1)
             ' This is a one-row buffer, sized to the upper bound so that indexes starting at
             ' lngFieldLowerBound fit.
-            ReDim varTemp(lngFirstArrayField)
+            ReDim varTemp(lngFieldUpperBound)
         End If
     
     On Error GoTo 0
@@ -64,14 +64,14 @@ Public Sub ArraySort(ByRef pArray As Object)
             ' split evenly.
             lngMid = lngMin + ((lngMax - lngMin) \ 2)
             If blnTwoDimension Then
-                For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                     varTemp(lngFieldNumber) = pArray(lngMin, lngFieldNumber)
                 Next lngFieldNumber
                 
-                For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                     pArray(lngMin, lngFieldNumber) = pArray(lngMid, lngFieldNumber)
                 Next lngFieldNumber
-                For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                     pArray(lngMid, lngFieldNumber) = varTemp(lngFieldNumber)
                 Next lngFieldNumber
             Else
@@ -110,14 +110,14 @@ Public Sub ArraySort(ByRef pArray As Object)
                         Exit Do
                     End If
                     
-                    For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                    For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                         varTemp(lngFieldNumber) = pArray(lngFirst, lngFieldNumber)
                     Next lngFieldNumber
                     
-                    For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                    For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                         pArray(lngFirst, lngFieldNumber) = pArray(lngLast, lngFieldNumber)
                     Next lngFieldNumber
-                    For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                    For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                         pArray(lngLast, lngFieldNumber) = varTemp(lngFieldNumber)
                     Next lngFieldNumber
                 Else
@@ -151,14 +151,14 @@ Public Sub ArraySort(ByRef pArray As Object)
             ' lngLast now holds the last element not above the pivot, so this swap puts the pivot
             ' at its final place, lngLast.
             If blnTwoDimension Then
-                For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                     varTemp(lngFieldNumber) = pArray(lngMin, lngFieldNumber)
                 Next lngFieldNumber
                 
-                For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                     pArray(lngMin, lngFieldNumber) = pArray(lngLast, lngFieldNumber)
                 Next lngFieldNumber
-                For lngFieldNumber = lngFieldLowerBound To lngFirstArrayField
+                For lngFieldNumber = lngFieldLowerBound To lngFieldUpperBound
                     pArray(lngLast, lngFieldNumber) = varTemp(lngFieldNumber)
                 Next lngFieldNumber
             Else

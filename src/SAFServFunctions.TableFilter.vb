@@ -14,7 +14,7 @@ Partial Public Module SAFServFunctions
 
         Dim SQLStr As String = ""
         Dim sUserID As String = "" : Dim iUserID As Integer
-        Dim sSecCategory As String = "" : Dim SecCategory As String = "" : Dim SecObject As String = ""
+        Dim sWhere As String = "" : Dim SecCategory As String = "" : Dim SecObject As String = ""
         Dim IDCol As String = "" : Dim DifSecObject As Boolean = False
         Dim TableInfo As ISAFParams
         Dim FilterRs As ISAFObject
@@ -155,11 +155,11 @@ Partial Public Module SAFServFunctions
                         TableInfo.ParamsValue("LeftJoin") = True
                         FCondition = FilterRs.Execute("ParseFields", TableInfo)
                         sFromList = TableInfo.ParamsValue("From")
-                        sSecCategory = TableInfo.ParamsValue("Where")
+                        sWhere = TableInfo.ParamsValue("Where")
                         FilterRs = Nothing
                         ' When ParseFields returns a blank condition, the Where part it wrote into
                         ' TableInfo is used instead.
-                        FCondition = "SELECT A23.ID FROM " & sFromList & " WHERE " & If(Trim(FCondition) = "", sSecCategory, FCondition)
+                        FCondition = "SELECT A23.ID FROM " & sFromList & " WHERE " & If(Trim(FCondition) = "", sWhere, FCondition)
 
                     Else
                         If [Alias] = "" Then

@@ -316,7 +316,7 @@ ErrVerbalSum:
        Private Function BigIntegerAsText(ByVal iCntr As Decimal, ByVal sText As String, Optional ConvLang As String = "") As String
            Dim sConv As String
            sConv = ""
-           Dim iHillended, iEnded As Decimal
+           Dim iDigit, iHundreds As Decimal
            ' Only the billions count can exceed 999 here. Millions and thousands are always below
            ' 1000 by construction, so they are spelled out. Larger counts are formatted with the
            ' "0 " pattern instead of words.
@@ -325,63 +325,63 @@ ErrVerbalSum:
            Else
                ' Example: 567 gives a hundreds digit of 5, then a tens digit of 6 and a units
                ' digit of 7.
-               iHillended = Int(iCntr / 100)
-               If iHillended > 0 Then
-                   ' iEnded keeps the hundreds digit because iHillended is reused for the tens
+               iDigit = Int(iCntr / 100)
+               If iDigit > 0 Then
+                   ' iHundreds keeps the hundreds digit because iDigit is reused for the tens
                    ' and then the units, and later steps must still subtract the hundreds.
-                   iEnded = iHillended
+                   iHundreds = iDigit
                    If ConvLang = "ENG" Then
-                       sConv = sConv & IntegerAsText(iHillended, " hundred ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, " hundred ", ConvLang)
                    ElseIf ConvLang = "LAT" Then
-                       sConv = sConv & IntegerAsText(iHillended, " simti ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, " simti ", ConvLang)
                    ElseIf ConvLang = "LIT" Then
-                       sConv = sConv & IntegerAsText(iHillended, " šimtai ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, " šimtai ", ConvLang)
                    Else
-                       sConv = sConv & IntegerAsText(iHillended, "sada ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, "sada ", ConvLang)
                    End If
                End If
                ' This is the tens digit of the remainder after the hundreds are removed.
-               iHillended = Int((iCntr - iHillended * 100) / 10)
+               iDigit = Int((iCntr - iDigit * 100) / 10)
                ' A tens digit of 2 to 9 takes the "-ty" form plus a separate unit. A tens digit
                ' of 1 goes to the teen branch. A tens digit of 0 leaves only the unit.
-               If iHillended > 1 Then
+               If iDigit > 1 Then
                    If ConvLang = "ENG" Then
-                       sConv = sConv & IntegerAsText(iHillended, "ty ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, "ty ", ConvLang)
                    ElseIf ConvLang = "LAT" Then
-                       sConv = sConv & IntegerAsText(iHillended, "desmit ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, "desmit ", ConvLang)
                    ElseIf ConvLang = "LIT" Then
-                       sConv = sConv & IntegerAsText(iHillended, "dešimt ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, "dešimt ", ConvLang)
                    Else
-                       sConv = sConv & IntegerAsText(iHillended, "kümmend ", ConvLang)
+                       sConv = sConv & IntegerAsText(iDigit, "kümmend ", ConvLang)
                    End If
                    ' This leaves the units digit.
-                   iHillended = iCntr - iEnded * 100 - iHillended * 10
+                   iDigit = iCntr - iHundreds * 100 - iDigit * 10
 
-                   If iHillended > 0 Then
-                       sConv = sConv & IntegerAsText(iHillended, " ", ConvLang)
+                   If iDigit > 0 Then
+                       sConv = sConv & IntegerAsText(iDigit, " ", ConvLang)
                    End If
                Else
                    ' The teen suffix is used only for 11 to 19. A value of exactly ten reaches
                    ' the Else below with a units value of 0.
-                   If iHillended > 0 Then
-                       iHillended = iCntr - iEnded * 100 - iHillended * 10
-                       If iHillended > 0 Then
+                   If iDigit > 0 Then
+                       iDigit = iCntr - iHundreds * 100 - iDigit * 10
+                       If iDigit > 0 Then
                            If ConvLang = "ENG" Then
-                               sConv = sConv & IntegerAsText(iHillended, "teen ", ConvLang)
+                               sConv = sConv & IntegerAsText(iDigit, "teen ", ConvLang)
                            ElseIf ConvLang = "LAT" Then
-                               sConv = sConv & IntegerAsText(iHillended, "padsmit ", ConvLang)
+                               sConv = sConv & IntegerAsText(iDigit, "padsmit ", ConvLang)
                            ElseIf ConvLang = "LIT" Then
-                               sConv = sConv & IntegerAsText(iHillended, "olika ", ConvLang)
+                               sConv = sConv & IntegerAsText(iDigit, "olika ", ConvLang)
                            Else
-                               sConv = sConv & IntegerAsText(iHillended, "teist ", ConvLang)
+                               sConv = sConv & IntegerAsText(iDigit, "teist ", ConvLang)
                            End If
                        Else
-                           sConv = sConv & IntegerAsText(iHillended, " ", ConvLang)
+                           sConv = sConv & IntegerAsText(iDigit, " ", ConvLang)
                        End If
                    Else
-                       iHillended = iCntr - iEnded * 100 - iHillended * 10
-                       If iHillended > 0 Then
-                           sConv = sConv & IntegerAsText(iHillended, " ", ConvLang)
+                       iDigit = iCntr - iHundreds * 100 - iDigit * 10
+                       If iDigit > 0 Then
+                           sConv = sConv & IntegerAsText(iDigit, " ", ConvLang)
                        End If
                    End If
                End If

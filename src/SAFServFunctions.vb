@@ -330,7 +330,7 @@ L_Exit:
         ' lookup returns no rows, that field is left unchanged.
         Dim s_Insert As String = ""
         ' Employees are read with SurName in place of Name.
-        Dim dTmp As String = ""
+        Dim sTable As String = ""
         ' The user option names which column of the lookup row is listed, with "Code" as the
         ' default. Quotes in values are doubled.
         Dim sDefaultParam As String = ""
@@ -355,34 +355,34 @@ L_Exit:
 100:                s = IDList(Trim(.Field(sTmp)))
 
 110:                If sTmp = "AccountIDS" Then
-120:                    dTmp = "BRAccount"
+120:                    sTable = "BRAccount"
 130:                    RegName = Left(sTmp, Len(sTmp) - 3)
 140:                ElseIf sTmp = "WorkerIDs" Then
-150:                    dTmp = "EREmployee"
+150:                    sTable = "EREmployee"
 160:                    RegName = Left(sTmp, Len(sTmp) - 3)
 170:                ElseIf sTmp = "PartnerIDs" Or sTmp = "SellerIDs" Then
-180:                    dTmp = "GRCompany"
+180:                    sTable = "GRCompany"
 190:                    RegName = Left(sTmp, Len(sTmp) - 3)
 200:                ElseIf sTmp = "CRCAssetsIDs" Then
-210:                    dTmp = "CRCapitalAssets"
+210:                    sTable = "CRCapitalAssets"
 220:                    RegName = Left(sTmp, Len(sTmp) - 3)
 230:                ElseIf sTmp = "ArtCompanyIDs" Then
-240:                    dTmp = "GRArticle"
+240:                    sTable = "GRArticle"
 250:                    RegName = Left(sTmp, Len(sTmp) - 3)
 260:                ElseIf sTmp = "SenderStoreIDs" Then
-270:                    dTmp = "DRStore"
+270:                    sTable = "DRStore"
 280:                    RegName = Left(sTmp, Len(sTmp) - 3)
 290:                ElseIf Mid(sTmp, 3, 8) = "Register" Then
-300:                    dTmp = Left(sTmp, Len(sTmp) - 3)
+300:                    sTable = Left(sTmp, Len(sTmp) - 3)
 310:                    RegName = Mid(sTmp, 2, Len(sTmp) - 4)
 320:                ElseIf sTmp = "WRPDependentIDs" Then
-330:                    dTmp = "WRPersonDependent"
+330:                    sTable = "WRPersonDependent"
 340:                    RegName = "PDependent"
 350:                ElseIf sTmp = "ExtraPAccountIDs" Or sTmp = "SocialPAccountIDs" Then
-360:                    dTmp = "WRPayAccount"
+360:                    sTable = "WRPayAccount"
 370:                    RegName = Left(sTmp, Len(sTmp) - 3)
 380:                Else
-390:                    dTmp = Left(sTmp, Len(sTmp) - 3)
+390:                    sTable = Left(sTmp, Len(sTmp) - 3)
 400:                    RegName = Mid(sTmp, 3, Len(sTmp) - 5)
 410:                End If
 420:                If Not ReportObj.Fields.Exists(RegName & "Codes") Then Continue For
@@ -397,8 +397,8 @@ L_Exit:
 500:                End If
 
 530:                ObjTmp = SAFConn.Parent.InitObject( _
-                        "SELECT A.Code, " & If(dTmp = "EREmployee", "A.SurName AS Name", "A.Name") & ", A.DXCode, '" & RegName & _
-                        "' AS RegName FROM " & dTmp & " A WHERE A.ID IN(" & s & ")", "", "", "", _
+                        "SELECT A.Code, " & If(sTable = "EREmployee", "A.SurName AS Name", "A.Name") & ", A.DXCode, '" & RegName & _
+                        "' AS RegName FROM " & sTable & " A WHERE A.ID IN(" & s & ")", "", "", "", _
                         SAFTypeLib.SAFRecordSetType.SAFOBJECT_LIST)
 
 540:            Else
