@@ -4,8 +4,6 @@ Imports SAFTypeLib
 
 Partial Public Module SAFServFunctions
 
-
-    '<AF:Method>
     Function CountCABalance(SAFConnect As ISAFConnect, IDCRCapitalAssets As Integer, Optional IDCADocRow As Integer = 0, Optional DocDate As Date = Date0, Optional ByRef BasicCost As Decimal = 0, Optional ByRef BasicCostRef As Decimal = 0, Optional ByRef DepreciatedCost As Decimal = 0, Optional ByRef DepreciatedCostRef As Decimal = 0, Optional ByRef DepreciationRate As Double = 0&, Optional ByRef DepreciationAmount As Decimal = 0, Optional ByRef DepreciationAmountRef As Decimal = 0, Optional ByRef Quantity As Double = 0&, Optional ByRef IDCALastRegRow As Integer = 0) As Boolean
 
 

@@ -130,7 +130,7 @@ Partial Public Module SAFServFunctions
             If CInt(pCheckObj.Field("C")) > 0 Then
                 'doklady s rezervovaným zbožím nelze automaticky označit jako proúčtované
                 'nejsou tudíž započítány ve váze zboží a chybí tedy v rozvaze
-                CallBack.MsgBox(77, SStr(pErr.str_askExistsReserved))
+                CallBack.MsgBox(77, SStr(safStrings.str_askExistsReserved))
                 Exit Function
             Else
                 If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyDocs, SStr(pErr), CStr(ParamsValue(Params, "CloseDate"))), SAFMsgBoxStyle.sbsYesNo) = SAFMsgBoxResult.sbrYes Then

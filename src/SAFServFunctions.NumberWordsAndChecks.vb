@@ -2,13 +2,6 @@ Option Compare Text
 
 Partial Public Module SAFServFunctions
 
-
-#Region "frmbSetSignCRCCheck"
-
-
-
-#End Region
-
 #Region "Column Functions"
   ''' <summary>
   ''' Returns the word for one digit joined with the suffix sText; digit 0 gives the word for ten.
